@@ -1,0 +1,7 @@
+namespace WeChat.Core
+{
+    public class BaseReqInfo
+    {
+        public string OpenId { get; set; }
+    }
+}
