@@ -35,7 +35,7 @@ Partial Public Class login
     '''自动生成的字段。
     '''若要进行修改，请将字段声明从设计器文件移到代码隐藏文件。
     '''</remarks>
-    Protected WithEvents VerifyCodeControl As Global.VerifyCodeControl
+    Protected WithEvents VerifyCodeControl As Global.WeChat.VerifyCodeControl
 
     '''<summary>
     '''btn_submit 控件。

@@ -260,4 +260,10 @@ Namespace WeChat.prs
             End Get
         End Property
     End Class
+    Public Delegate Sub GetCenterBusinessCompletedEventHandler(ByVal sender As Object, ByVal e As GetCenterBusinessCompletedEventArgs)
+
+    Public Delegate Sub GetPartnerDataCompletedEventHandler(ByVal sender As Object, ByVal e As GetPartnerDataCompletedEventArgs)
+
+    Public Delegate Sub SetPartnerDataCompletedEventHandler(ByVal sender As Object, ByVal e As SetPartnerDataCompletedEventArgs)
+
 End Namespace

@@ -295,4 +295,18 @@ Namespace WeChat.ws_iPhone_for_wechat
             End Get
         End Property
     End Class
+    <System.Xml.Serialization.XmlTypeAttribute([Namespace]:="http://tempuri.org/")>  _
+    Public Class DictionaryEntry
+        Public Key As Object
+        Public Value As Object
+    End Class
+
+    Public Delegate Sub Get_Province_InfoCompletedEventHandler(ByVal sender As Object, ByVal e As Get_Province_InfoCompletedEventArgs)
+
+    Public Delegate Sub Get_City_Info_ByProvinceCompletedEventHandler(ByVal sender As Object, ByVal e As Get_City_Info_ByProvinceCompletedEventArgs)
+
+    Public Delegate Sub Get_Center_Info_ByProvinceCityCompletedEventHandler(ByVal sender As Object, ByVal e As Get_Center_Info_ByProvinceCityCompletedEventArgs)
+
+    Public Delegate Sub Insert_Cust_Register_detailCompletedEventHandler(ByVal sender As Object, ByVal e As Insert_Cust_Register_detailCompletedEventArgs)
+
 End Namespace
