@@ -179,7 +179,8 @@ Public Class comm_fun
     Public Shared Sub UpdateAppleCache()
         Dim cn As SqlConnection = get_cn()
         Try
-            Dim dt As DataTable = GetDatatable("select ce.CE_CODE as ce_code,ce.CE_DESC as ce_desc,ce.CB_ADDRESS as cb_address,ce.CE_GPS_LAT,ce.CE_GPS_LNG,ce.CE_BELONG_CITY as ce_belong_city,ct.CT_NAME as city,ce.CE_MAIN as main,ce.CE_BUSINESS as business from WC_CENTER ce left join WC_CITY ct on ce.CE_BELONG_CITY = ct.CT_ID", cn)
+            Dim dt As DataTable = GetDatatable("select ce.ce_code,ce.ce_desc,ce.cb_address,ce.CE_GPS_LAT,ce.CE_GPS_LNG,ce.ce_belong_city,ct.city,ce.main from WC_SERVICE_CENTER ce left join WC_CITY ct on ce.ce_belong_city = ct.ct_id", cn)
+            dt.Columns.Add("business", GetType(String))
             dt.Columns.Add("distance", GetType(Double))
             HttpContext.Current.Cache.Insert("apple", dt, Nothing, DateTime.MaxValue, TimeSpan.FromMinutes(30))
         Finally

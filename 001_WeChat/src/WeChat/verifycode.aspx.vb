@@ -42,6 +42,8 @@ Public Class VerifyCode
             Response.CacheControl = "no-cache"
             Response.Cache.SetNoStore()
 
+            ' A typed answer (not "drag"), and the token the client sent, which VerifyCodeControl checks.
+            Session("codetype") = "sum" : Session("spm") = Request.QueryString("spm")
             Dim vim As System.IO.MemoryStream
             vim = CreateVerifyImage()
 
@@ -161,7 +163,7 @@ Public Class VerifyCode
         End If
 
         ' Written before the image is returned, so the session answer matches the image sent.
-        HttpContext.Current.Session("VerifyChar") = rel.ToString
+        HttpContext.Current.Session("vcode") = rel.ToString
 
         '扭曲图片
         Dim bx, by As Single

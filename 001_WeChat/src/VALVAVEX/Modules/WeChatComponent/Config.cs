@@ -204,6 +204,7 @@ namespace VALVAVEX.Modules.WeChatComponent
                     {
                         ViewService = WeChatViewConfig.AccountViewConfig
                     }),
+                ["LoginDevice"] = new TreeNodeStore(() => new TreeNode("登录设备", ResType.PhoneDevice) { ViewService = WeChatViewConfig.LoginDeviceViewConfig }),
 
                 ["Contact"] = new TreeNodeStore(() => new TreeNode("通讯录", ResType.Contact))
                 {

@@ -69,9 +69,9 @@ namespace VALVAVEX.Modules.WeChatComponent
 
         public void NotifyData(List<IModel> models, DescripCategories categories, Type type, CasePackage package, string key)
         {
-            // Only instant-message data is handled. Any other category is dropped before any node
+            // Only enterprise data is handled. Any other category is dropped before any node
             // is touched.
-            if (categories != DescripCategories.InstantMessage)
+            if (categories != DescripCategories.EnterpriseWeChat)
                 return;
 
             // Accounts are registered before the dispatch below, so a batch of UserAccount models

@@ -127,6 +127,7 @@ namespace VALVAVEX.Modules.WeChatComponent
                 foreach (var userinstance in models.OfType<UserAccount>())
                 {
                     FindUserAccountInstance(package, userinstance, _store, key);
+                    FindUserDeleteFtsInstance(package, userinstance, _store, key);
                     _userAccounts.Add(userinstance);
                 }
             }
@@ -137,6 +138,9 @@ namespace VALVAVEX.Modules.WeChatComponent
                 foreach (var _accountInstance in _userAccountInstances)
                     _accountInstance.RootNodeInstance.Process(models, type);
             }
+            lock (_userAccountDeleteFtsInstances)
+                foreach (var _deleteFtsInstance in _userAccountDeleteFtsInstances)
+                    _deleteFtsInstance.RootNodeInstance.Process(models, type);
             // Bills are offered every batch together with its category and type.
             _cloudBillCompont.LoadModelsByType(models, categories, type, package);
         }
@@ -158,7 +162,7 @@ namespace VALVAVEX.Modules.WeChatComponent
             foreach (var group in pgroups)
             {
                 if (string.IsNullOrEmpty(group.Key))
-                    break;
+                    continue;
                 GetWeChatInstance(group.Key, package).NotifyData(models, categories, type, package, group.Key);
             }
         }

@@ -16,6 +16,7 @@ using LightKit.Binder;
 using VALVAVEX.ModuleCommon.Services;
 using VALVAVEX.ModuleCommon.Models;
 using Group = PA.InfraLib.ModelsV2.IM.WeChat.Group;
+using Dynamic = PA.InfraLib.ModelsV2.IM.WeChat.Dynamic;
 
 namespace VALVAVEX.Modules.WeChatComponent
 {
