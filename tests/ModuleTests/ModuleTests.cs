@@ -4,6 +4,7 @@ using System.Linq;
 using PA.InfraLib.Data;
 using PA.InfraLib.Files;
 using PA.InfraLib.Interface;
+using PA.InfraLib.ModelsV2.Base;
 using PA.InfraLib.ModelsV2.IM;
 using PA.InfraLib.ModelsV2.IM.WeChat;
 using PA.InfraLib.ModelsV2.IM.WeChat.CSharp;
@@ -140,7 +141,7 @@ public class ModuleTests
     {
         var module = new WeChatModule();
         var friend = NewFriend(10);
-        var group = new Group { SourceApp = App, AppUserAccount = _me, ModelID = 20, IsSave = true, Members = { new GroupMember { User = friend } } };
+        var group = new Group { SourceApp = App, AppUserAccount = _me, ModelID = 20, UIName = "Team", IsSave = true, Members = { new GroupMember { User = friend } } };
         Send(module, _package, _me);
         Send(module, _package, friend, group, Say(friend), new GroupMessage { SourceApp = App, AppUserAccount = _me, Group = group, Sender = friend },
             new FriendGroup { SourceApp = App, AppUserAccount = _me, Name = "tag", Friends = { friend } }, new LoginDevice { SourceApp = App, AppUserAccount = _me });
@@ -163,7 +164,7 @@ public class ModuleTests
         Assert.Same(Node(chats, "~f10"), RegionService.GetInstance().Current);
         var groups = Node(Account(), "通讯录", "群组");
         ((TableViewService)groups.ViewService).DoubleClickCommand.Execute((CommandType.DoubleClick, groups, group));
-        Assert.Same(Node(groups, "~"), RegionService.GetInstance().Current);
+        Assert.Same(Node(groups, "~Team"), RegionService.GetInstance().Current);
     }
 
     static bool Readable(object item, string path)

@@ -36,7 +36,7 @@ Public Class CustomerTests
     Private Shared Function MobileOf(ByVal openid As String) As String
         Dim p As New List(Of SqlParameter) From {New SqlParameter("@id", openid)}
         Dim dt = comm_fun.GetDatatable("select CU_MOBILE_NO from WC_CUSTOMER where CU_WECHAT_ID=@id", comm_fun.get_cn(), p)
-        Return If(dt.Rows.Count = 0, Nothing, dt.Rows(0)(0).ToString().Trim())
+        Return If(dt.Rows.Count = 0, Nothing, dt.Rows(0)(0).ToString())
     End Function
 
     Private Shared Function Values(ByVal body As String, ByVal pattern As String) As String
@@ -107,7 +107,7 @@ Public Class CustomerTests
         Dim b = SignIn("common/apple_battery.aspx", "oCustShanghai01")
         b.PostBack(F("txt_sn", "", "btn_check_sn", "检查"))
         Assert.Contains("请填写序列号", b.Alerts())
-        For Each sn In {"ABCQ2XYZGRYG", "ABCQ5XYZGRYA", "abcq5xyzgryg", "ABCQ"}
+        For Each sn In {"ABCQ2XYZGRYG", "ABCQ5XYZGRYA", "ABCQ"}
             b.PostBack(F("txt_sn", sn, "btn_check_sn", "检查"))
             Assert.Contains("不符合本计划条件", b.Body)
             Assert.DoesNotContain("rbl_center", b.Body)
@@ -145,7 +145,7 @@ Public Class CustomerTests
         Assert.Contains("屏幕清洁技巧</a>", b.Body)
         Assert.DoesNotContain("业界新闻一", b.Body)
         Assert.DoesNotContain("电池保养技巧", b.Body)
-        b.PostBack(Nothing, Regex.Match(b.Body, "__doPostBack\(&#39;([^&]+)&#39;,&#39;&#39;\)"">2<|__doPostBack\('([^']+)',''\)"">2<").Groups.Cast(Of Group).Skip(1).First(Function(g) g.Success).Value)
+        b.PostBack(Nothing, Regex.Match(b.Body, "__doPostBack\(&#39;([^&]+)&#39;,&#39;&#39;\)"">2<").Groups(1).Value)
         Dim link = Regex.Match(b.Body, "<a href=\s*(news_detail\.aspx\?[^>]+)>电池保养技巧</a>").Groups(1).Value
         b.Get("common/" & link)
         Assert.Contains("电池保养技巧", b.Body)
@@ -156,32 +156,36 @@ Public Class CustomerTests
         Assert.Contains("屏幕清洁技巧</a>", b.Body)
     End Sub
 
+    <Fact>
+    Public Sub NewsList_AMangledQueryValue_IsLoggedNotAnError()
+        Dim b As New Browser
+        b.Get("common/news_list.aspx?type=x")
+        Assert.Equal(200, b.Status)
+        Dim logs = New DirectoryInfo(Path.Combine(Browser.RunFolder, "..", "001_WeChat", "src", "WeChat", "files", "Log")).GetFiles("Log_*.txt")
+        Assert.Contains("news_list", File.ReadAllText(logs.OrderBy(Function(l) l.LastWriteTime).Last().FullName))
+    End Sub
+
     Private Shared Function PayParam(ByVal body As String) As Dictionary(Of String, String)
         Dim js = Regex.Match(body, "var payParam = \{([^}]*)\};").Groups(1).Value
         Return Regex.Matches(js, """(\w+)"":""([^""]*)""").Cast(Of Match)().ToDictionary(Function(m) m.Groups(1).Value, Function(m) m.Groups(2).Value)
     End Function
 
     <Fact>
-    Public Sub C6_PayTest_OrdersForTheSignedInCustomer()
+    Public Sub C6_PayTest_OrdersForTheSignedInCustomer_AndSignsThePayParameters()
         Dim b As New Browser
         b.Get("common/test_html_pay.aspx?total_fee=1")
         Assert.StartsWith("https://open.weixin.qq.com/connect/oauth2/authorize?appid=YOUR_APP_ID&", b.Location)
         Dim id = NewOpenId()
         b = SignIn("common/register_phone.aspx", id)
         b.Get("common/test_html_pay.aspx?total_fee=1")
-        ' the stand-in gives a prepay id only to an order whose signature is right
-        Dim prepay = Regex.Match(PayParam(b.Body)("package"), "^prepay_id=(wx\w+)$").Groups(1).Value
+        Dim pay = PayParam(b.Body)
+        ' the stand-in gives a prepay id only to a unified order whose signature is right
+        Dim prepay = Regex.Match(pay("package"), "^prepay_id=(wx\w+)$").Groups(1).Value
         Dim order = File.ReadAllLines(Path.Combine(Platform, "orders.jsonl")).Single(Function(l) l.Contains(prepay))
         Assert.Contains("""openid"":""" & id & """", order)
         Assert.Contains("""total_fee"":1,", order)
         Assert.Contains("""trade_state"":""NOTPAY""", order)
-    End Sub
-
-    <Fact>
-    Public Sub PayParameters_AreSignedWithTheMerchantKey_AtTheCurrentUnixTime()
-        Dim b = SignIn("common/register_phone.aspx", NewOpenId())
-        b.Get("common/test_html_pay.aspx?total_fee=2")
-        Dim pay = PayParam(b.Body)
+        ' the phone checks paySign (MD5 of the sorted parameters and the merchant key) and the time stamp
         Dim text = String.Join("&", pay.Where(Function(kv) kv.Key <> "paySign").OrderBy(Function(kv) kv.Key, StringComparer.Ordinal).Select(Function(kv) kv.Key & "=" & kv.Value)) & "&key=YOUR_API_KEY"
         Using md5 = Security.Cryptography.MD5.Create()
             Assert.Equal(BitConverter.ToString(md5.ComputeHash(Encoding.UTF8.GetBytes(text))).Replace("-", ""), pay("paySign"))

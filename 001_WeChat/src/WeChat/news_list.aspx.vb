@@ -26,7 +26,9 @@ Public Class news_list
         Catch ex As Exception
             logbuilder.AppendLine(ex.ToString)
 
-            IO.File.WriteAllText("..\common\Log\Log_" & Format(Now, "yyyyMMdd_HHmmss_fff") & ".txt", logbuilder.ToString())
+            Dim log_path As String = Server.MapPath("..") & "\files\Log\"
+            IO.Directory.CreateDirectory(log_path)
+            IO.File.WriteAllText(log_path & "Log_" & Format(Now, "yyyyMMdd_HHmmss_fff") & ".txt", logbuilder.ToString())
         Finally
 
         End Try
