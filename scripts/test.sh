@@ -5,8 +5,9 @@ ROOT=$(cd "$(dirname "$0")/.." && pwd)
 cd "$ROOT"
 export MONO_IOMAP=all
 dotnet build 002_WeChatCore/src/WeChat.Core.csproj -nologo -v q || exit 1
-dotnet build 002_WeChatCore/example -nologo -v q || exit 1
+dotnet run --project 002_WeChatCore/example || exit 1
 dotnet build 001_WeChat/src/VALVAVEX/Example -nologo -v q || exit 1
+mono 001_WeChat/src/VALVAVEX/Example/bin/Debug/net48/Example.exe | tail -n 5 || exit 1
 bash scripts/start.sh || { bash scripts/stop.sh; exit 1; }
 passed=0; failed=0
 for t in tests/CoreTests tests/ModuleTests tests/WebTests; do

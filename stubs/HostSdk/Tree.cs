@@ -7,6 +7,7 @@ using System.Linq.Expressions;
 using PA.InfraLib;
 using PA.InfraLib.Data;
 using PA.InfraLib.Interface;
+using VALVAVEX.ModuleCommon.Common;
 using VALVAVEX.ModuleCommon.Models;
 using VALVAVEX.ModuleCommon.Services;
 using VALVAVEX.ModuleCommon.ViewServices;
@@ -120,16 +121,15 @@ namespace VALVAVEX.ModuleCommon.Models
         public IEnumerable<T> Get<T>() { lock (_items) return _items.OfType<T>().ToArray(); }
     }
 
-    /// <summary>Node templates by name; each template makes one node per package and key and keeps it.</summary>
+    /// <summary>Node templates by name; Get makes a node from the template, named by key.</summary>
     public class TreeNodeStore
     {
         private readonly Func<TreeNode> _create;
         private readonly Dictionary<string, TreeNodeStore> _children = new Dictionary<string, TreeNodeStore>();
-        private readonly Dictionary<(CasePackage, string), TreeNode> _nodes = new Dictionary<(CasePackage, string), TreeNode>();
 
         public TreeNodeStore(Func<TreeNode> create) { _create = create; }
-        public TreeNodeStore(object module, Func<TreeNode> create) : this(create) { }
-        public TreeNodeStore(object module, TreeNodeType type, TreeNodeType subType, Func<TreeNode> create) : this(create) { }
+        public TreeNodeStore(ModuleBase module, Func<TreeNode> create) : this(create) { }
+        public TreeNodeStore(ModuleBase module, TreeNodeType type, TreeNodeType subType, Func<TreeNode> create) : this(create) { }
 
         public TreeNodeStore this[string name] { get => _children[name]; set => _children[name] = value; }
 
@@ -137,13 +137,9 @@ namespace VALVAVEX.ModuleCommon.Models
 
         public TreeNode Get(CasePackage package, string key)
         {
-            lock (_nodes)
-            {
-                if (!_nodes.TryGetValue((package, key), out var node))
-                    _nodes.Add((package, key), node = _create());
-                node.Name = key;
-                return node;
-            }
+            var node = _create();
+            node.Name = key;
+            return node;
         }
     }
 

@@ -67,10 +67,10 @@ static class Program
             new Note { SourceApp = App, Title = "Morning news" }, new Note { SourceApp = App, Title = "Evening news" }, new Note { Title = "Local" });
 
         var nodes = NodeService.GetInstance();
-        Print("WeChat (accounts, recovered data, bills)", nodes.Find(package, TreeNodeType.SourceNode, TreeNodeType.AppNode, App, null));
+        Print("WeChat (accounts and recovered data)", nodes.Find(package, TreeNodeType.SourceNode, TreeNodeType.AppNode, App, null));
+        Print("Bills", nodes.Find(package, TreeNodeType.SourceNode, TreeNodeType.CloudBillNode, App, null));
         Print("Enterprise WeChat", nodes.Find(package, TreeNodeType.MainFunction, TreeNodeType.FileSource, Work, null));
         Print("Subscriptions", nodes.Find(package, TreeNodeType.WeChatSubscribers, "微信订阅号", null));
-        Console.WriteLine($"Bill root is the app root: {ReferenceEquals(nodes.Find(package, TreeNodeType.CloudBillNode, App, null), nodes.Find(package, TreeNodeType.AppNode, App, null))}");
     }
 
     /// <summary>Hands the records over as the host does: one batch per record type.</summary>
