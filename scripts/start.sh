@@ -8,7 +8,7 @@ ROOT=$(cd "$(dirname "$0")/.." && pwd)
 RUN=$ROOT/run
 WEB=$ROOT/001_WeChat/src/WeChat
 bash "$ROOT/scripts/stop.sh" >/dev/null 2>&1 || true
-mkdir -p "$RUN/mail" "$RUN/platform" "$RUN/nginx"
+mkdir -p "$RUN/mail/new" "$RUN/mail/cur" "$RUN/mail/tmp" "$RUN/platform" "$RUN/nginx"
 if [ -z "$NO_BUILD" ]; then
   dotnet build "$ROOT/001_WeChat/src/App.vbproj" -nologo -v q
   dotnet build "$ROOT/stubs/SqlServer" -nologo -v q -o "$RUN/bin/SqlServer"

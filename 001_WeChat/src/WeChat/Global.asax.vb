@@ -4,7 +4,7 @@ Public Class Global_asax
 
     ''' <summary>A form value that request validation rejects is shown on WELRITRAErrorPage.</summary>
     Sub Application_Error(ByVal sender As Object, ByVal e As EventArgs)
-        Dim ex As HttpRequestValidationException = TryCast(Server.GetLastError(), HttpRequestValidationException)
+        Dim ex As HttpRequestValidationException = TryCast(Server.GetLastError().GetBaseException(), HttpRequestValidationException)
         If ex Is Nothing Then Exit Sub
         Response.Clear()
         Dim page As New WELRITRAErrorPage(ex.Message, Context)

@@ -8,9 +8,9 @@
 <script src="node_modules/jquery/dist/jquery.min.js"></script>
 <script>
 function check() {
-    if ($.trim($('#txt_ID').val()) == '') { alert('请填写工号!'); return false; }
-    if ($.trim($('#txt_pwd').val()) == '') { alert('请填写密码!'); return false; }
-    if ($('#VerifyCodeControl_htxt_vcode').val() == '') { alert('请填写验证码!'); return false; }
+    if ($.trim($('#txt_ID').val()) == '') { alert("请填写工号!"); return false; }
+    if ($.trim($('#txt_pwd').val()) == '') { alert("请填写密码!"); return false; }
+    if ($('#VerifyCodeControl_htxt_vcode').val() == '') { alert("请填写验证码!"); return false; }
     return true;
 }
 </script>
