@@ -29,11 +29,7 @@ Public Class Browser
 
     ''' <summary>Posts the last page back with its hidden fields, the given fields and the event target.</summary>
     Public Function PostBack(ByVal fields As Dictionary(Of String, String), Optional ByVal eventTarget As String = "", Optional ByVal eventArgument As String = "") As String
-        Dim form As New Dictionary(Of String, String)
-        For Each m As Match In Regex.Matches(Body, "<input[^>]*type=""hidden""[^>]*>", RegexOptions.IgnoreCase)
-            Dim name = Regex.Match(m.Value, "name=""([^""]*)""").Groups(1).Value
-            form(WebUtility.HtmlDecode(name)) = WebUtility.HtmlDecode(Regex.Match(m.Value, "value=""([^""]*)""").Groups(1).Value)
-        Next
+        Dim form = HiddenFields()
         form("__EVENTTARGET") = eventTarget
         form("__EVENTARGUMENT") = eventArgument
         If fields IsNot Nothing Then
@@ -45,6 +41,15 @@ Public Class Browser
         Return Send(Url, "application/x-www-form-urlencoded", Encoding.UTF8.GetBytes(data), Nothing)
     End Function
 
+    ''' <summary>The last page's hidden fields (view state, event validation, ...).</summary>
+    Private Function HiddenFields() As Dictionary(Of String, String)
+        Dim form As New Dictionary(Of String, String)
+        For Each m As Match In Regex.Matches(Body, "<input[^>]*type=""hidden""[^>]*>", RegexOptions.IgnoreCase)
+            form(WebUtility.HtmlDecode(Regex.Match(m.Value, "name=""([^""]*)""").Groups(1).Value)) = WebUtility.HtmlDecode(Regex.Match(m.Value, "value=""([^""]*)""").Groups(1).Value)
+        Next
+        Return form
+    End Function
+
     ''' <summary>Posts a multipart form (the last page's hidden fields, the fields, and one file).</summary>
     Public Function PostFile(ByVal fields As Dictionary(Of String, String), ByVal fileField As String, ByVal fileName As String, ByVal content As Byte()) As String
         Dim boundary = "----b" & Guid.NewGuid().ToString("N")
@@ -53,10 +58,7 @@ Public Class Browser
                         Dim b = Encoding.UTF8.GetBytes(s)
                         ms.Write(b, 0, b.Length)
                     End Sub
-        Dim form As New Dictionary(Of String, String)
-        For Each m As Match In Regex.Matches(Body, "<input[^>]*type=""hidden""[^>]*>", RegexOptions.IgnoreCase)
-            form(WebUtility.HtmlDecode(Regex.Match(m.Value, "name=""([^""]*)""").Groups(1).Value)) = WebUtility.HtmlDecode(Regex.Match(m.Value, "value=""([^""]*)""").Groups(1).Value)
-        Next
+        Dim form = HiddenFields()
         For Each kv In fields
             form(kv.Key) = kv.Value
         Next
