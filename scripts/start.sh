@@ -1,7 +1,7 @@
 #!/usr/bin/env bash
 # Builds, then starts on 127.0.0.1: the SQL Server stand-in (14330), the platform stand-in (8081),
 # python3-aiosmtpd as the SMTP server (8025, mail kept in run/mail), and the web application on
-# fastcgi-mono-server4 (9001) behind nginx: http://127.0.0.1:8080/wechat/
+# fastcgi-mono-server4 (9001) behind nginx: http://127.0.0.1/wechat/
 # Stop with scripts/stop.sh. Logs and data under run/.
 set -e
 ROOT=$(cd "$(dirname "$0")/.." && pwd)
@@ -24,7 +24,7 @@ MONO_IOMAP=all nohup fastcgi-mono-server4 /applications=/wechat:"$WEB" /socket=t
 sed -e "s|@RUN@|$RUN|g" "$ROOT/scripts/nginx.conf" > "$RUN/nginx/nginx.conf"
 nginx -c "$RUN/nginx/nginx.conf" -p "$RUN/nginx"
 for i in $(seq 1 60); do
-  curl -s -o /dev/null http://127.0.0.1:8081/ && curl -s -o /dev/null "http://127.0.0.1:8080/wechat/login.aspx" && break
+  curl -s -o /dev/null http://127.0.0.1:8081/ && curl -s -o /dev/null "http://127.0.0.1/wechat/login.aspx" && break
   sleep 1
 done
-echo "site: http://127.0.0.1:8080/wechat/login.aspx"
+echo "site: http://127.0.0.1/wechat/login.aspx"

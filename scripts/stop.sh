@@ -6,5 +6,4 @@ for s in fastcgi smtp platform sqlserver; do
   [ -f "$RUN/$s.pid" ] && kill "$(cat "$RUN/$s.pid")" 2>/dev/null
   rm -f "$RUN/$s.pid"
 done
-pkill -f "fastcgi-mono-server4.*127.0.0.1:9001" 2>/dev/null
 true

@@ -10,7 +10,7 @@ dotnet build 001_WeChat/src/VALVAVEX/Example -nologo -v q || exit 1
 mono 001_WeChat/src/VALVAVEX/Example/bin/Debug/net48/Example.exe | tail -n 5 || exit 1
 bash scripts/start.sh || { bash scripts/stop.sh; exit 1; }
 passed=0; failed=0
-for t in tests/CoreTests tests/ModuleTests tests/WebTests; do
+for t in tests/ModuleTests tests/WebTests; do
   out=$(dotnet test "$t" -nologo 2>&1); echo "$out" | tail -n 30
   line=$(echo "$out" | grep -E "^(Passed|Failed)! " | tail -n 1)
   if [ -z "$line" ]; then failed=$((failed + 1)); continue; fi

@@ -23,12 +23,7 @@ foreach (var l in File.ReadAllLines(conf).Select(l => l.Split(' ', StringSplitOp
     if (l.Length == 3 && l[0] == "app") apps[l[1]] = l[2];
     else if (l.Length == 3 && l[0] == "mch") mchs[l[1]] = l[2];
 
-// Tokens outlive a restart of the stand-in (the web app keeps its token until it expires).
-var tokenFile = Path.Combine(data, "tokens.txt");
 var tokens = new ConcurrentDictionary<string, (string App, DateTime Until)>();
-if (File.Exists(tokenFile))
-    foreach (var t in File.ReadAllLines(tokenFile).Select(l => l.Split(' ')).Where(t => t.Length == 3))
-        tokens[t[0]] = (t[1], DateTime.FromBinary(long.Parse(t[2])));
 var codes = new ConcurrentDictionary<string, (string App, string OpenId, string Scope, DateTime Until)>();
 var lockObj = new object();
 var jsonOpt = new JsonSerializerOptions { Encoder = JavaScriptEncoder.UnsafeRelaxedJsonEscaping };
@@ -54,9 +49,7 @@ app.MapGet("/cgi-bin/token", (string grant_type, string appid, string secret) =>
     var bad = CheckApp(appid, secret);
     if (bad != null) return bad;
     var token = Id(64);
-    var until = DateTime.Now.AddSeconds(7200);
-    tokens[token] = (appid, until);
-    Append("tokens.txt", $"{token} {appid} {until.ToBinary()}");
+    tokens[token] = (appid, DateTime.Now.AddSeconds(7200));
     return Results.Json(new { access_token = token, expires_in = 7200 });
 });
 
@@ -80,7 +73,8 @@ app.MapPost("/cgi-bin/message/custom/send", async (HttpRequest req, string acces
     return Err(0, "ok");
 });
 
-// Web sign-in: the stand-in plays the phone client and signs in the user named in signin_openid.txt.
+// Web sign-in: the stand-in plays the phone client and signs in the user named in signin_openid.txt;
+// with none named, the code it hands back resolves to no user.
 app.MapGet("/connect/oauth2/authorize", (string appid, string redirect_uri, string response_type, string scope, string state) =>
 {
     if (appid == null || !apps.ContainsKey(appid)) return Results.BadRequest("invalid appid");
@@ -89,7 +83,7 @@ app.MapGet("/connect/oauth2/authorize", (string appid, string redirect_uri, stri
     var f = Path.Combine(data, "signin_openid.txt");
     var openid = File.Exists(f) ? File.ReadAllText(f).Trim() : "";
     var code = Id(32);
-    codes[code] = (appid, openid == "" ? "oSTUB0000000000000000000001" : openid, scope, DateTime.Now.AddMinutes(5));
+    if (openid != "") codes[code] = (appid, openid, scope, DateTime.Now.AddMinutes(5));
     var sep = redirect_uri.Contains('?') ? "&" : "?";
     return Results.Redirect($"{redirect_uri}{sep}code={code}&state={Uri.EscapeDataString(state ?? "")}");
 });
@@ -128,19 +122,20 @@ app.MapPost("/pay/unifiedorder", async (HttpRequest req) =>
     if (!mchs.TryGetValue(f["mch_id"], out var key)) return PayFail("mch_id参数格式错误");
     if (!string.Equals(Sign(f, key), f["sign"], StringComparison.OrdinalIgnoreCase)) return PayFail("签名错误");
     if (!int.TryParse(f["total_fee"], out var fee) || fee <= 0) return PayFail("total_fee参数格式错误");
-    string prepay;
+    var prepay = "wx" + DateTime.Now.ToString("yyyyMMddHHmmss") + Id(18);
+    bool taken;
     lock (lockObj)
     {
         var orders = Path.Combine(data, "orders.jsonl");
-        var old = File.Exists(orders) ? File.ReadLines(orders).Select(l => JsonDocument.Parse(l).RootElement)
-            .FirstOrDefault(o => o.GetProperty("mch_id").GetString() == f["mch_id"] && o.GetProperty("out_trade_no").GetString() == f["out_trade_no"]) : default;
-        prepay = old.ValueKind == JsonValueKind.Object ? old.GetProperty("prepay_id").GetString() : "wx" + DateTime.Now.ToString("yyyyMMddHHmmss") + Id(18);
-        if (old.ValueKind != JsonValueKind.Object)
+        taken = File.Exists(orders) && File.ReadLines(orders).Select(l => JsonDocument.Parse(l).RootElement)
+            .Any(o => o.GetProperty("mch_id").GetString() == f["mch_id"] && o.GetProperty("out_trade_no").GetString() == f["out_trade_no"]);
+        if (!taken)
             File.AppendAllText(orders, JsonSerializer.Serialize(new { time = Now(), prepay_id = prepay, appid = f["appid"], mch_id = f["mch_id"],
                 out_trade_no = f["out_trade_no"], total_fee = fee, body = f["body"], openid = f.GetValueOrDefault("openid"), trade_type = f["trade_type"], trade_state = "NOTPAY" }, jsonOpt) + "\n");
     }
-    var r = new Dictionary<string, string> { ["return_code"] = "SUCCESS", ["return_msg"] = "OK", ["appid"] = f["appid"], ["mch_id"] = f["mch_id"],
-        ["nonce_str"] = Id(16), ["result_code"] = "SUCCESS", ["prepay_id"] = prepay, ["trade_type"] = f["trade_type"] };
+    var r = new Dictionary<string, string> { ["return_code"] = "SUCCESS", ["return_msg"] = "OK", ["appid"] = f["appid"], ["mch_id"] = f["mch_id"], ["nonce_str"] = Id(16) };
+    if (taken) { r["result_code"] = "FAIL"; r["err_code"] = "INVALID_REQUEST"; r["err_code_des"] = "201 商户订单号重复"; }
+    else { r["result_code"] = "SUCCESS"; r["prepay_id"] = prepay; r["trade_type"] = f["trade_type"]; }
     r["sign"] = Sign(r, key);
     return PayXml(r);
 });

@@ -2,7 +2,7 @@
 // SQLite (Microsoft.Data.Sqlite) and answers what System.Data.SqlClient sends: prelogin (encryption
 // not supported), LOGIN7, SQL batches, RPC for sp_executesql and stored procedures with OUTPUT
 // parameters, and failures as ERROR tokens. The T-SQL is turned into SQLite's on the way.
-// Usage: SqlServer <port> <schema.sql> [database file]   (no file: in memory; an existing file is kept)
+// Usage: SqlServer <port> <schema.sql> <database file>   (the file is made anew from the schema)
 using System.Globalization;
 using System.Net;
 using System.Net.Sockets;
@@ -10,7 +10,7 @@ using System.Text;
 using System.Text.RegularExpressions;
 using Microsoft.Data.Sqlite;
 
-class Proc { public List<(string Name, string Type, bool Out, string Default)> Params = new(); public List<string> Body; }
+class Proc { public List<(string Name, string Type, bool Out)> Params = new(); public List<string> Body; }
 class Result { public List<(string Name, char Kind, bool Max)> Cols; public List<object[]> Rows; public long Count; }
 
 static class SqlServer
@@ -25,17 +25,17 @@ static class SqlServer
 
     static int Main(string[] args)
     {
-        if (args.Length < 2) { Console.Error.WriteLine("usage: SqlServer <port> <schema.sql> [database file]"); return 2; }
+        if (args.Length < 3) { Console.Error.WriteLine("usage: SqlServer <port> <schema.sql> <database file>"); return 2; }
         Encoding.RegisterProvider(CodePagesEncodingProvider.Instance);
         Ansi = Encoding.GetEncoding(936);
-        bool fresh = args.Length < 3 || !File.Exists(args[2]);
-        Db = new SqliteConnection("Data Source=" + (args.Length < 3 ? ":memory:" : args[2]));
+        File.Delete(args[2]);
+        Db = new SqliteConnection("Data Source=" + args[2]);
         Db.Open();
         var text = Regex.Replace(File.ReadAllText(args[1]), @"('(?:[^']|'')*')|--[^\n]*", m => m.Groups[1].Value);
         try
         {
             foreach (var batch in Regex.Split(text, @"^\s*GO\s*$", RegexOptions.Multiline | RegexOptions.IgnoreCase))
-                Define(batch, fresh);
+                Define(batch);
         }
         catch (Exception e) { Console.Error.WriteLine(args[1] + ": " + e.Message); return 1; }
         var listener = new TcpListener(IPAddress.Loopback, int.Parse(args[0]));
@@ -48,17 +48,15 @@ static class SqlServer
         }
     }
 
-    // A schema batch: CREATE PROCEDURE and CREATE FUNCTION are kept, anything else runs (new database only).
-    static void Define(string batch, bool fresh)
+    // A schema batch: CREATE PROCEDURE and CREATE FUNCTION are kept, anything else runs.
+    static void Define(string batch)
     {
         var m = Regex.Match(batch, @"^\s*CREATE\s+PROC(?:EDURE)?\s+([\w\[\]\.]+)(.*?)\bAS\b(.*)$", I);
         if (m.Success)
         {
             var p = new Proc();
-            var ps = m.Groups[2].Value.Trim();
-            if (ps.StartsWith('(') && ps.EndsWith(')')) ps = ps[1..^1];
-            foreach (Match d in Regex.Matches(ps, @"@(\w+)\s+(\w+(?:\s*\([^)]*\))?)(?:\s*=\s*('(?:[^']|'')*'|[^\s,]+))?(\s+OUT(?:PUT)?)?", I))
-                p.Params.Add((d.Groups[1].Value.ToLowerInvariant(), d.Groups[2].Value, d.Groups[4].Success, d.Groups[3].Success ? d.Groups[3].Value : null));
+            foreach (Match d in Regex.Matches(m.Groups[2].Value, @"@(\w+)\s+(\w+(?:\s*\([^)]*\))?)(\s+OUT(?:PUT)?)?", I))
+                p.Params.Add((d.Groups[1].Value.ToLowerInvariant(), d.Groups[2].Value, d.Groups[3].Success));
             var body = Regex.Match(m.Groups[3].Value, @"^\s*BEGIN\b(.*)\bEND\s*;?\s*$", I);
             p.Body = Split(body.Success ? body.Groups[1].Value : m.Groups[3].Value);
             Procs[Name(m.Groups[1].Value)] = p;
@@ -66,8 +64,7 @@ static class SqlServer
         }
         m = Regex.Match(batch, @"^\s*CREATE\s+FUNCTION\s+([\w\[\]\.]+)\s*\(\s*\)\s*RETURNS\s+\w+(?:\s*\([^)]*\))?\s+AS\s+BEGIN\s+RETURN\s+(.*?);?\s*END\s*;?\s*$", I);
         if (m.Success) { Funcs[Name(m.Groups[1].Value)] = "(" + Translate(m.Groups[2].Value) + ")"; return; }
-        if (fresh)
-            foreach (var s in Split(batch)) Run(s, new Dictionary<string, object>());
+        foreach (var s in Split(batch)) Run(s, new Dictionary<string, object>());
     }
 
     static string Name(string n) => Regex.Replace(n, @"^(\[?dbo\]?\.)|[\[\]]", "", RegexOptions.IgnoreCase);
@@ -99,11 +96,10 @@ static class SqlServer
         sql = Regex.Replace(sql, @"(\[dbo\]|\bdbo)\.", "", RegexOptions.IgnoreCase);
         foreach (var f in Funcs) sql = Regex.Replace(sql, @"\[?\b" + f.Key + @"\b\]?\s*\(\s*\)", f.Value.Replace("$", "$$"), RegexOptions.IgnoreCase);
         sql = Regex.Replace(sql, @"\bGETDATE\s*\(\s*\)", "datetime('now','localtime')", RegexOptions.IgnoreCase);
-        sql = Regex.Replace(sql, @"\bISNULL\s*\(", "IFNULL(", RegexOptions.IgnoreCase);
         // + next to a string literal joins text
         sql = Regex.Replace(sql, @"(\u0001\d+\u0002)\s*\+|\+\s*(?=\u0001)", m => m.Groups[1].Success ? m.Groups[1].Value + " ||" : "|| ");
         sql = Regex.Replace(sql, @"(?<!@)@(\w+)", m => "@" + m.Groups[1].Value.ToLowerInvariant());
-        var top = Regex.Match(sql, @"^(\s*SELECT\s+)TOP\s*\(?\s*(\d+)\s*\)?\s*", RegexOptions.IgnoreCase);
+        var top = Regex.Match(sql, @"^(\s*SELECT\s+)TOP\s+(\d+)\s*", RegexOptions.IgnoreCase);
         if (top.Success) sql = top.Groups[1].Value + sql[top.Length..].TrimEnd() + " LIMIT " + top.Groups[2].Value;
         if (Regex.IsMatch(sql, @"^\s*CREATE\s+TABLE", RegexOptions.IgnoreCase))
         {
@@ -117,10 +113,8 @@ static class SqlServer
     static Result Run(string stmt, Dictionary<string, object> vars)
     {
         var s = Translate(stmt).Trim();
-        if (s == "" || Regex.IsMatch(s, @"^(SET\s+(NOCOUNT|ANSI_\w+|QUOTED_IDENTIFIER)\b|RETURN\b)", RegexOptions.IgnoreCase)) return null;
-        var m = Regex.Match(s, @"^DECLARE\s+@(\w+)\s+\w+(?:\s*\([^)]*\))?(?:\s*=\s*(.*))?$", I);
-        if (m.Success) { vars[m.Groups[1].Value] = m.Groups[2].Success ? Scalar("SELECT " + m.Groups[2].Value, vars) : null; return null; }
-        m = Regex.Match(s, @"^(?:SET|SELECT)\s+@(\w+)\s*=\s*(.*)$", I);
+        if (s == "") return null;
+        var m = Regex.Match(s, @"^SELECT\s+@(\w+)\s*=\s*(.*)$", I);
         if (m.Success) { vars[m.Groups[1].Value] = Scalar("SELECT " + m.Groups[2].Value, vars); return null; }
         using var cmd = Command(s, vars);
         using var r = cmd.ExecuteReader();
@@ -152,22 +146,21 @@ static class SqlServer
         return v is DBNull ? null : v;
     }
 
-    // The TDS type of a column: i int, l bigint, b bit, f float, d datetime, s nvarchar.
+    // The TDS type of a column: i int, b bit, f float, d datetime, s nvarchar.
     static char Kind(string type, IEnumerable<object> values)
     {
         if (type is "" or "INTEGER" or "REAL" or "TEXT" or "BLOB") // no declared type: from the values
         {
             var v = values.Where(x => x is not (null or DBNull)).ToList();
-            if (v.Count > 0 && v.All(x => x is long)) return v.All(x => (long)x is >= int.MinValue and <= int.MaxValue) ? 'i' : 'l';
+            if (v.Count > 0 && v.All(x => x is long)) return 'i';
             return v.Count > 0 && v.All(x => x is long or double) ? 'f' : 's';
         }
         return Regex.Replace(type.ToLowerInvariant(), @"\s*\(.*", "") switch
         {
-            "int" or "integer" or "smallint" or "tinyint" => 'i',
-            "bigint" => 'l',
+            "int" or "integer" => 'i',
             "bit" => 'b',
-            "float" or "real" or "decimal" or "numeric" or "money" => 'f',
-            "datetime" or "smalldatetime" or "date" or "datetime2" => 'd',
+            "float" => 'f',
+            "datetime" => 'd',
             _ => 's'
         };
     }
@@ -179,7 +172,7 @@ static class SqlServer
         {
             return k switch
             {
-                'i' or 'l' => Convert.ToInt64(v, Inv),
+                'i' => Convert.ToInt64(v, Inv),
                 'b' => v is string s ? (bool.TryParse(s, out var b) ? b : Convert.ToDouble(s, Inv) != 0) : Convert.ToDouble(v, Inv) != 0,
                 'f' => Convert.ToDouble(v, Inv),
                 'd' => v as DateTime? ?? DateTime.Parse(Convert.ToString(v, Inv), Inv),
@@ -348,7 +341,6 @@ static class SqlServer
         switch (k)
         {
             case 'i': w.Write((byte)0x26); w.Write((byte)4); break;
-            case 'l': w.Write((byte)0x26); w.Write((byte)8); break;
             case 'b': w.Write((byte)0x68); w.Write((byte)1); break;
             case 'f': w.Write((byte)0x6D); w.Write((byte)8); break;
             case 'd': w.Write((byte)0x6F); w.Write((byte)8); break;
@@ -373,7 +365,6 @@ static class SqlServer
         switch (k)
         {
             case 'i': w.Write((byte)4); w.Write((int)(long)v); break;
-            case 'l': w.Write((byte)8); w.Write((long)v); break;
             case 'b': w.Write((byte)1); w.Write((bool)v); break;
             case 'f': w.Write((byte)8); w.Write((double)v); break;
             case 'd':
@@ -423,10 +414,10 @@ static class SqlServer
             foreach (var d in proc.Params)
             {
                 var given = ps.FindIndex(p => p.Name == d.Name && (p.Status & 2) == 0);
-                if (given < 0 && d.Default == null && !d.Out) fail ??= $"Procedure or function '{name}' expects parameter '@{d.Name}', which was not supplied.";
-                var v = given >= 0 ? ps[given].Value : d.Default == null ? null : Scalar("SELECT " + Translate(d.Default), vars);
+                if (given < 0 && !d.Out) fail ??= $"Procedure or function '{name}' expects parameter '@{d.Name}', which was not supplied.";
+                var v = given >= 0 ? ps[given].Value : null;
                 char k = Kind(d.Type, new[] { v });
-                vars[d.Name] = v is string s && k is 'i' or 'l' or 'b' ? (k == 'b' ? Conv(k, s) is true ? 1L : 0L : Conv(k, s)) : v;
+                vars[d.Name] = v is string s && k is 'i' or 'b' ? (k == 'b' ? Conv(k, s) is true ? 1L : 0L : Conv(k, s)) : v;
             }
         }
         else { fail = $"Could not find stored procedure '{name}'."; body = new(); }
@@ -443,29 +434,20 @@ static class SqlServer
         Done(w, 0xFE, 0, 0, 0);
     }
 
-    // A parameter value (TYPE_INFO and data) as SQLite takes it: long, double, string or bytes.
+    // A parameter value (TYPE_INFO and data) as SQLite takes it: int, long or string. The types the pages
+    // send: int, bit, smalldatetime, varchar, nvarchar, nchar.
     static object Param(BinaryReader r)
     {
         byte t = r.ReadByte();
         int len;
         switch (t)
         {
-            case 0x26: case 0x68: case 0x6D: case 0x6F: case 0x6E: case 0x24:
+            case 0x26: case 0x68: case 0x6F:
                 r.ReadByte(); len = r.ReadByte(); return len == 0 ? null : Fixed(t, r.ReadBytes(len));
-            case 0x30: case 0x32: return Fixed(t, r.ReadBytes(1));
-            case 0x34: return Fixed(t, r.ReadBytes(2));
-            case 0x38: case 0x3B: case 0x3A: case 0x7A: return Fixed(t, r.ReadBytes(4));
-            case 0x7F: case 0x3E: case 0x3D: case 0x3C: return Fixed(t, r.ReadBytes(8));
-            case 0x6A: case 0x6C:
-                r.ReadByte(); r.ReadByte(); byte scale = r.ReadByte(); len = r.ReadByte();
-                if (len == 0) return null;
-                bool positive = r.ReadByte() == 1;
-                var m = r.ReadBytes(len - 1).Concat(new byte[16]).ToArray();
-                return (double)new decimal(BitConverter.ToInt32(m, 0), BitConverter.ToInt32(m, 4), BitConverter.ToInt32(m, 8), !positive, scale);
-            case 0xA7: case 0xAF: case 0xE7: case 0xEF: case 0xA5: case 0xAD:
+            case 0xA7: case 0xE7: case 0xEF:
             {
                 int max = r.ReadUInt16();
-                if (t is not (0xA5 or 0xAD)) r.ReadBytes(5);
+                r.ReadBytes(5);
                 byte[] b;
                 if (max == 0xFFFF)
                 {
@@ -475,35 +457,16 @@ static class SqlServer
                     b = ms.ToArray();
                 }
                 else { len = r.ReadUInt16(); if (len == 0xFFFF) return null; b = r.ReadBytes(len); }
-                return Text(t, b);
-            }
-            case 0x23: case 0x63: case 0x22:
-            {
-                r.ReadInt32(); if (t != 0x22) r.ReadBytes(5);
-                len = r.ReadInt32();
-                return len < 0 ? null : Text(t, r.ReadBytes(len));
+                return t == 0xA7 ? Ansi.GetString(b) : Encoding.Unicode.GetString(b);
             }
             default: throw new InvalidOperationException($"Parameter type 0x{t:X2} is not supported.");
         }
     }
 
-    static object Text(byte t, byte[] b) => t is 0xE7 or 0xEF or 0x63 ? Encoding.Unicode.GetString(b) : t is 0xA7 or 0xAF or 0x23 ? Ansi.GetString(b) : b;
-
-    static object Fixed(byte t, byte[] b)
+    static object Fixed(byte t, byte[] b) => t switch
     {
-        switch (t)
-        {
-            case 0x68: case 0x32: return b[0] != 0 ? 1L : 0L;
-            case 0x6D: case 0x3E: case 0x3B: return b.Length == 4 ? BitConverter.ToSingle(b) : BitConverter.ToDouble(b);
-            case 0x6E: case 0x3C: case 0x7A:
-                return (b.Length == 4 ? BitConverter.ToInt32(b) : (long)BitConverter.ToInt32(b) << 32 | BitConverter.ToUInt32(b, 4)) / 10000.0;
-            case 0x24: return new Guid(b).ToString();
-            case 0x6F: case 0x3D: case 0x3A:
-                var d = b.Length == 4
-                    ? new DateTime(1900, 1, 1).AddDays(BitConverter.ToUInt16(b)).AddMinutes(BitConverter.ToUInt16(b, 2))
-                    : new DateTime(1900, 1, 1).AddDays(BitConverter.ToInt32(b)).AddMilliseconds(Math.Round(BitConverter.ToUInt32(b, 4) / 0.3));
-                return d.ToString(d.Millisecond == 0 ? "yyyy-MM-dd HH:mm:ss" : "yyyy-MM-dd HH:mm:ss.fff", Inv);
-            default: return b.Length switch { 1 => (long)b[0], 2 => BitConverter.ToInt16(b), 4 => BitConverter.ToInt32(b), _ => BitConverter.ToInt64(b) };
-        }
-    }
+        0x68 => b[0] != 0 ? 1L : 0L,
+        0x6F => new DateTime(1900, 1, 1).AddDays(BitConverter.ToUInt16(b)).AddMinutes(BitConverter.ToUInt16(b, 2)).ToString("yyyy-MM-dd HH:mm:ss", Inv), // smalldatetime
+        _ => BitConverter.ToInt32(b)
+    };
 }

@@ -158,11 +158,13 @@ Public Class CustomerTests
 
     <Fact>
     Public Sub NewsList_AMangledQueryValue_IsLoggedNotAnError()
+        Dim folder = Path.Combine(Browser.RunFolder, "..", "001_WeChat", "src", "WeChat", "files", "Log")
+        Dim logs = Function() If(Directory.Exists(folder), Directory.GetFiles(folder, "Log_*.txt"), New String() {})
+        Dim before = logs()
         Dim b As New Browser
         b.Get("common/news_list.aspx?type=x")
         Assert.Equal(200, b.Status)
-        Dim logs = New DirectoryInfo(Path.Combine(Browser.RunFolder, "..", "001_WeChat", "src", "WeChat", "files", "Log")).GetFiles("Log_*.txt")
-        Assert.Contains("news_list", File.ReadAllText(logs.OrderBy(Function(l) l.LastWriteTime).Last().FullName))
+        Assert.Contains(logs().Except(before), Function(l) File.ReadAllText(l).Contains("news_list"))
     End Sub
 
     Private Shared Function PayParam(ByVal body As String) As Dictionary(Of String, String)

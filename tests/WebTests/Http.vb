@@ -1,3 +1,4 @@
+Imports System.Data.SqlClient
 Imports System.IO
 Imports System.Net
 Imports System.Text
@@ -8,7 +9,7 @@ Imports System.Text.RegularExpressions
 ''' its hidden fields (view state, event validation, ...) as a browser would.
 ''' </summary>
 Public Class Browser
-    Public Const Site As String = "http://127.0.0.1:8080/wechat/"
+    Public Shared ReadOnly Site As String = "http://127.0.0.1/wechat/"
     Public Shared ReadOnly RunFolder As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "..", "run"))
     Public Cookies As New CookieContainer
     Public Status As Integer
@@ -16,6 +17,15 @@ Public Class Browser
     Public Body As String = ""
     Public Headers As WebHeaderCollection
     Public Url As String
+
+    ''' <summary>Loads the rows the tests need (TestRows.sql) into the started database, once, before the site is first used.</summary>
+    Shared Sub New()
+        Using cn = comm_fun.get_cn()
+            cn.Open()
+            Dim cmd As New SqlCommand(File.ReadAllText(Path.Combine(RunFolder, "..", "tests", "WebTests", "TestRows.sql")), cn)
+            cmd.ExecuteNonQuery()
+        End Using
+    End Sub
 
     ''' <summary>Opens a page, path relative to the site (e.g. "login.aspx").</summary>
     Public Function [Get](ByVal page As String) As String

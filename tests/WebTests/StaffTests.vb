@@ -254,7 +254,11 @@ Public Class StaffTests
         Using thumb As New Bitmap(Path.Combine(folder, name.Replace(".jpg", "_small.jpg")))
             Assert.Equal(New Size(30, 20), thumb.Size)
         End Using
-        Assert.Contains("/wechat/files/upload_image/" & name & "&#39;", b.Body)
+        ' the link a staff member copies opens the image
+        Dim link = Regex.Match(b.Body, "(http://[^&]*/wechat/files/upload_image/" & name & ")&#39;").Groups(1).Value
+        Dim image As New Browser
+        image.Get(link)
+        Assert.Equal("image/jpeg", image.Headers("Content-Type"))
         b.PostBack(Nothing, Target(b.Body, "2"))
         name = Regex.Match(b.Body, ">photo1\.jpg</span>.*?>(\d{17}\.jpg)</span>", RegexOptions.Singleline).Groups(1).Value
         b.PostBack(Nothing, Target(b.Body, "删除", name))
@@ -288,7 +292,7 @@ Public Class StaffTests
         Dim b As New Browser
         For i = 1 To 10
             LogIn(b, "lock01", "wrong")
-            Assert.StartsWith("您的登录密码输入错误，还有 " & (10 - i) & " 次机会。", b.Alerts())
+            Assert.StartsWith("密码错误, 可能是你的密码已被", b.Alerts())
         Next
         LogIn(b, "lock01", Pwd)
         Assert.StartsWith("登录密码错误超过10次或者帐号未激活。", b.Alerts())

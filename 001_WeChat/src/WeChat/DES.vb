@@ -9,7 +9,7 @@ Namespace WeChat
 ''' </summary>
 Public Class DES
     Private Shared Function Provider() As DESCryptoServiceProvider
-        Dim key As Byte() = Encoding.UTF8.GetBytes(ConfigurationManager.AppSettings("DESKey").PadRight(8).Substring(0, 8))
+        Dim key As Byte() = Encoding.UTF8.GetBytes(ConfigurationManager.AppSettings("DESKey"))
         Return New DESCryptoServiceProvider With {.Key = key, .IV = key}
     End Function
 
@@ -22,7 +22,6 @@ Public Class DES
     End Function
 
     Public Shared Function Encrypt(ByVal text As String) As String
-        If text Is Nothing Then Return ""
         Using des As DESCryptoServiceProvider = Provider()
             Return Convert.ToBase64String(Transform(Encoding.UTF8.GetBytes(text), des.CreateEncryptor()))
         End Using

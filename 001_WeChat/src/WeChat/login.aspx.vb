@@ -130,7 +130,7 @@ Partial Public Class login
                         Return
                     End Try
 
-                    If Not UserID.Equals("") Or txt_pwd.Text.Trim <> "" Then
+                    If Not UserID.Equals("") Or txt_pwd.Text.Trim.Equals(userPWD) Then
                         If txt_pwd.Text.Trim <> "" Then
                             If userPWD <> txt_pwd.Text.Trim Then
                                 action("LOGIN", False, "Password Error", Gobj_cn)

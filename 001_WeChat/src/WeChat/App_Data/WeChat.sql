@@ -140,7 +140,6 @@ CREATE PROCEDURE pr_trace_log_add
     @result varchar(6) OUTPUT
 AS
 BEGIN
-    SET NOCOUNT ON;
     INSERT INTO WC_TRACE_LOG (TL_FUNCTION, TL_USER_ID, TL_IP, TL_SUCCESS, TL_REMARK, TL_CREATE_DATE)
     VALUES (@TL_FUNCTION, @TL_USER_ID, @TL_IP, @TL_SUCCESS, @TL_REMARK, dbo.fn_getlocaldate());
     SELECT @result = CASE WHEN COUNT(*) > 3 THEN '1' ELSE '0' END FROM WC_TRACE_LOG
@@ -155,7 +154,6 @@ CREATE PROCEDURE pr_user_active_edit
     @result varchar(6) OUTPUT
 AS
 BEGIN
-    SET NOCOUNT ON;
     UPDATE wc_user SET ur_active = 0, ur_online = 0 WHERE ur_user_id = @ur_user_id;
     SELECT @result = CASE WHEN COUNT(*) > 0 THEN '1' ELSE '0' END FROM wc_user
     WHERE ur_user_id = @ur_user_id AND ur_active = 0;
@@ -171,7 +169,6 @@ CREATE PROCEDURE PR_REGISTER
     @result int OUTPUT
 AS
 BEGIN
-    SET NOCOUNT ON;
     UPDATE WC_CUSTOMER SET CU_MOBILE_NO = @CU_MOBILE_NO, CU_NAME = @CU_NAME WHERE CU_WECHAT_ID = @CU_WECHAT_ID;
     INSERT INTO WC_CUSTOMER (CU_WECHAT_ID, CU_MOBILE_NO, CU_NAME)
     SELECT @CU_WECHAT_ID, @CU_MOBILE_NO, @CU_NAME
@@ -208,47 +205,6 @@ INSERT INTO WC_CITY (ct_id, city) VALUES (1, N'北京'), (2, N'上海');
 INSERT INTO WC_SERVICE_CENTER (ce_code, ce_desc, cb_address, CE_GPS_LAT, CE_GPS_LNG, ce_belong_city, main) VALUES
 ('BJ01', N'北京朝阳服务中心', N'北京市朝阳区建国路1号', 39.9087, 116.4606, 1, N'电池更换'),
 ('BJ02', N'北京海淀服务中心', N'北京市海淀区中关村大街2号', 39.9834, 116.3162, 1, N'电池更换'),
-('BJ03', N'北京西城服务点', N'北京市西城区西单北大街3号', 39.9138, 116.3787, 1, N''),
 ('SH01', N'上海浦东服务中心', N'上海市浦东新区世纪大道4号', 31.2352, 121.5058, 2, N'电池更换'),
 ('SH02', N'上海徐汇服务中心', N'上海市徐汇区漕溪北路5号', 31.1940, 121.4370, 2, N'电池更换');
-GO
-
--- rows for the customer pages: a bound customer, two customers' last locations (the platform's
--- coordinates; one nearest the Shanghai Xuhui centre, one nearest the Beijing centre without main)
--- and eleven articles of one type (two pages of the list).
-INSERT INTO WC_CUSTOMER (CU_WECHAT_ID, CU_NAME, CU_MOBILE_NO) VALUES ('oCustBound0001', N'张三', '13900000003');
-INSERT INTO WC_CUSTOMER_LOCATION (CL_WECHAT_ID, CL_LATITUDE, CL_LONGITUDE) VALUES
-('oCustShanghai01', 31.190, 121.426),
-('oCustBeijing001', 39.907, 116.366);
-INSERT INTO WC_ARTICLE (AR_TYPE, AR_TITLE, AR_CONTENT, AR_OTHER_URL) VALUES
-('S', N'电池保养技巧', N'<td>充电到八成即可。</td>', N'https://www.example.com/tips/battery'),
-('S', N'技巧二', N'<td>技巧二</td>', NULL), ('S', N'技巧三', N'<td>技巧三</td>', NULL),
-('S', N'技巧四', N'<td>技巧四</td>', NULL), ('S', N'技巧五', N'<td>技巧五</td>', NULL),
-('S', N'技巧六', N'<td>技巧六</td>', NULL), ('S', N'技巧七', N'<td>技巧七</td>', NULL),
-('S', N'技巧八', N'<td>技巧八</td>', NULL), ('S', N'技巧九', N'<td>技巧九</td>', NULL),
-('S', N'技巧十', N'<td>技巧十</td>', NULL), ('S', N'屏幕清洁技巧', N'<td>用软布擦拭屏幕。</td>', NULL),
-('N', N'业界新闻一', N'<td>新闻</td>', NULL);
-GO
-
--- rows for send_msg
-INSERT INTO WC_CUSTOMER (CU_WECHAT_ID, CU_NICKNAME, CU_MOBILE_NO) VALUES ('oCustSend0001', N'李四', '13800000001');
-GO
-
--- rows for the staff pages: staff whose password is pass1234 (in the form Password_Encrypt_ASC
--- reads; lock01 is locked out and mail01 asks for its password until refused, by the tests), a
--- member and six other customers with messages to reply to (two pages of each list).
-INSERT INTO wc_user (ur_user_id, ur_name, ur_password, ur_email, ur_type, ur_active) VALUES
-('staff01', N'王五', N'00700061007300730031003200330034', N'staff01@company.example', '1', 1),
-('lock01', N'赵六', N'00700061007300730031003200330034', N'lock01@company.example', '1', 1),
-('mail01', N'孙七', N'00700061007300730031003200330034', N'mail01@company.example', '1', 1);
-INSERT INTO WC_CUSTOMER (CU_WECHAT_ID, CU_NICKNAME, CU_CARD_NO) VALUES ('oVip0001', N'会员甲', 'C0001'),
-('oGen0001', N'客户一', NULL), ('oGen0002', N'客户二', NULL), ('oGen0003', N'客户三', NULL),
-('oGen0004', N'客户四', NULL), ('oGen0005', N'客户五', NULL), ('oGen0006', N'客户六', NULL);
-INSERT INTO WC_CUSTOMER_MESSAGE (CM_WECHAT_ID, CM_CONTENT, CM_RECEIVE_DATE) VALUES
-('oVip0001', N'电池什么时候能换好?', '2026-01-01 09:00'), ('oVip0001', N'门店几点开门?', '2026-01-01 09:01'),
-('oVip0001', N'可以上门取机吗?', '2026-01-01 09:02'), ('oVip0001', N'<b>谢谢</b>', '2026-01-01 09:03'),
-('oGen0001', N'屏幕碎了', '2026-01-02 09:00'), ('oGen0001', N'发错了', '2026-01-02 09:01'),
-('oGen0002', N'保修多久?', '2026-01-02 09:02'), ('oGen0002', N'重复的留言', '2026-01-02 09:03'),
-('oGen0003', N'留言三', '2026-01-02 09:04'), ('oGen0004', N'留言四', '2026-01-02 09:05'),
-('oGen0005', N'留言五', '2026-01-02 09:06'), ('oGen0006', N'留言六', '2026-01-02 09:07');
 GO
