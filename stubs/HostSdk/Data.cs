@@ -4,7 +4,7 @@ using System.Collections.Generic;
 
 namespace PA.InfraLib
 {
-    public enum DescripCategories { IM, InstantMessage, EnterpriseWeChat, WeChatSubscription }
+    public enum DescripCategories { IM, EnterpriseWeChat, WeChatSubscription }
 }
 
 namespace PA.InfraLib.Interface

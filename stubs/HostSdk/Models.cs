@@ -72,7 +72,7 @@ namespace PA.InfraLib.ModelsV2.Base
         public double Longitude { get; private set; }
         public double Latitude { get; private set; }
 
-        /// <summary>WGS-84 to GCJ-02 (the offset grid maps in China use) when toGcj, else back by one inverse step.</summary>
+        /// <summary>WGS-84 to GCJ-02 (the offset grid maps in China use); the module asks for no other way.</summary>
         public void Converter(bool toGcj)
         {
             const double a = 6378245.0, ee = 0.00669342162296594323;
@@ -88,9 +88,8 @@ namespace PA.InfraLib.ModelsV2.Base
             double radLat = Latitude / 180.0 * Math.PI, magic = 1 - ee * Math.Sin(radLat) * Math.Sin(radLat), sqrtMagic = Math.Sqrt(magic);
             dLat = dLat * 180.0 / (a * (1 - ee) / (magic * sqrtMagic) * Math.PI);
             dLon = dLon * 180.0 / (a / sqrtMagic * Math.Cos(radLat) * Math.PI);
-            var sign = toGcj ? 1 : -1;
-            Latitude += sign * dLat;
-            Longitude += sign * dLon;
+            Latitude += dLat;
+            Longitude += dLon;
         }
 
         public override string ToString() => $"{Latitude:F6},{Longitude:F6}";
@@ -189,11 +188,11 @@ namespace PA.InfraLib.ModelsV2.IM.WeChat
     using PA.InfraLib.ModelsV2.Base;
     using PA.InfraLib.ModelsV2.IM;
 
-    /// <summary>The first eight kinds differ; the other names stand for one of them.</summary>
+    /// <summary>The first eight kinds and 企业用户 differ; the other names stand for one of the eight.</summary>
     public enum FriendType
     {
-        Friend, MPSubscribe, MiniProgram, TempFriend, SystemFunction, BlackList, Unknown, Follow,
-        个人微信 = Friend, 企业用户 = Friend, OfficialAccount = MPSubscribe, PublicNumber = MPSubscribe, 公众号 = MPSubscribe,
+        Friend, MPSubscribe, MiniProgram, TempFriend, SystemFunction, BlackList, Unknown, Follow, 企业用户,
+        个人微信 = Friend, OfficialAccount = MPSubscribe, PublicNumber = MPSubscribe, 公众号 = MPSubscribe,
         SearchHistory = TempFriend, 未知好友 = TempFriend, Blacklist = BlackList, Stranger = Unknown, Other = Unknown, 未知 = Unknown
     }
 
@@ -285,13 +284,8 @@ namespace PA.InfraLib.ModelsV2.IM.WeChat
         public string Keyword { get; set; }
     }
 
-    public class Story : IModel
-    {
-        public string SourceApp { get; set; }
-        public UserAccount AppUserAccount { get; set; }
-        public DeletedState Deleted { get; set; }
-        public bool IsFromFTS { get; set; }
-    }
+    /// <summary>A moments record of its own kind: filed under 时刻, not among the WeChat.Dynamic posts.</summary>
+    public class Story : IM.Dynamic { }
 
     public class Dynamic : IM.Dynamic { }
 

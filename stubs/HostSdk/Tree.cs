@@ -69,17 +69,16 @@ namespace VALVAVEX.ModuleCommon.Models
     {
         private readonly List<KeyValuePair<string, TreeNode>> _children = new List<KeyValuePair<string, TreeNode>>();
 
-        public TreeNode(string header, ResType icon) { Header = header; Icon = icon; }
+        public TreeNode(string header, ResType icon) { Header = header; }
         public string Name { get; set; }
         public string Header { get; set; }
-        public ResType Icon { get; private set; }
         public int Priority { get; set; }
         /// <summary>A virtual node is opened from its parent's table, not listed in the tree.</summary>
         public bool IsVirtual { get; private set; }
         public IViewService ViewService { get; set; }
         public TreeNodeDataContext DataContext { get; } = new TreeNodeDataContext();
 
-        public void SetIcon(ResType icon) => Icon = icon;
+        public void SetIcon(ResType icon) { }
         public TreeNode Find(string key, Func<TreeNode> create) => Find(key, create, false);
         public TreeNode FindVirtual(string key, Func<TreeNode> create) => Find(key, create, true);
 

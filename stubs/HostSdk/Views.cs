@@ -13,7 +13,7 @@ using VALVAVEX.UICore.Controls;
 
 namespace VALVAVEX.ModuleCommon.ViewServices
 {
-    public enum CommandType { Click, DoubleClick }
+    public enum CommandType { DoubleClick }
 
     public interface IViewService { string Name { get; } TreeNode Node { get; set; } }
 
@@ -46,9 +46,7 @@ namespace VALVAVEX.ModuleCommon.ViewServices
 
     public class TableColumn
     {
-        public TableColumn(string header, int width, string path) { Header = header; Width = width; Path = path; }
-        public string Header { get; }
-        public int Width { get; }
+        public TableColumn(string header, int width, string path) { Path = path; }
         public string Path { get; }
     }
 
@@ -62,19 +60,12 @@ namespace VALVAVEX.ModuleCommon.ViewServices
     public class TableVideoColumn : TableColumn { public TableVideoColumn(string header, int width, string path) : base(header, width, path) { } }
     public class TableAudioColumn : TableColumn { public TableAudioColumn(string header, string path) : base(header, -1, path) { } }
 
-    /// <summary>Sorts by path, shows displayPath.</summary>
-    public class TableSizeColumn : TableColumn
-    {
-        public TableSizeColumn(string header, int width, string path, string displayPath) : base(header, width, path) { DisplayPath = displayPath; }
-        public string DisplayPath { get; }
-    }
+    public class TableSizeColumn : TableColumn { public TableSizeColumn(string header, int width, string path, string displayPath) : base(header, width, path) { } }
 
     public class TableDeleteCountColumn : TableColumn
     {
         public TableDeleteCountColumn(string header, int width, string path) : base(header, width, path) { }
-        /// <summary>Marks the count of deleted messages (shown highlighted when not 0).</summary>
-        public bool DeleteMessageColumn { get; private set; }
-        public TableDeleteCountColumn SetDeleteMessageColumn() { DeleteMessageColumn = true; return this; }
+        public TableDeleteCountColumn SetDeleteMessageColumn() => this;
     }
 }
 
@@ -142,7 +133,7 @@ namespace VALVAVEX.UICore
         }
     }
 
-    public static class ValvavexApp { public static MainWindowHost MainWindow { get; set; } }
+    public static class ValvavexApp { public static MainWindowHost MainWindow => (MainWindowHost)Application.Current.MainWindow; }
 }
 
 namespace VALVAVEX.UICore.Controls

@@ -22,7 +22,7 @@ using Group = PA.InfraLib.ModelsV2.IM.WeChat.Group;
 
 public class ModuleTests
 {
-    const string App = "com.tencent.mm", Work = "com.tencent.wework";
+    const string App = "com.tencent.mm", Work = "com.tencent.wework", Beta = "wx.beta";
     readonly CasePackage _package = new CasePackage { Entity = { PackageId = "p1" } };
     readonly UserAccount _me = new UserAccount { SourceApp = App, Account = "wxid_me", NickName = "Me", ModelID = 1 };
 
@@ -59,19 +59,28 @@ public class ModuleTests
         new FriendMessage { SourceApp = App, AppUserAccount = _me, Friend = friend, Sender = friend, Deleted = deleted, IsFromFTS = fts };
 
     [Fact]
-    public void M1_WeChatTreeFilesAnAccountsRecords()
+    public void M1_WeChatTreeFilesEachAppsAccountsAndRecords()
     {
         var module = new WeChatModule();
         var friend = NewFriend(10);
-        Send(module, _package, _me);
-        Send(module, _package, friend, new LoginDevice { SourceApp = App, AppUserAccount = _me }, Say(friend),
-            new Favorites { SourceApp = App, AppUserAccount = _me }, new Favorites { SourceApp = App, AppUserAccount = new UserAccount() });
+        var other = new UserAccount { SourceApp = Beta, Account = "wxid_b", ModelID = 2 };
+        var otherFriend = new Friend { SourceApp = Beta, AppUserAccount = other, ModelID = 11 };
+        Send(module, _package, _me, other, new UserAccount { Account = "no app" });
+        Send(module, _package, friend, otherFriend, new Friend { AppUserAccount = _me, ModelID = 12 }, new LoginDevice { SourceApp = App, AppUserAccount = _me }, Say(friend),
+            new Favorites { SourceApp = App, AppUserAccount = _me }, new Favorites { SourceApp = App, AppUserAccount = new UserAccount() },
+            new SearchRecord { SourceApp = App, AppUserAccount = _me }, new BillRecord { SourceApp = App, AppUserAccount = _me }, new BillRecord { SourceApp = Beta, AppUserAccount = other });
 
+        Assert.Equal(new[] { "Me(wxid_me)", "Me(wxid_me)(恢复数据)" }, Headers(Root(_package, TreeNodeType.AppNode, App)));
+        Assert.Equal(new[] { "wxid_b", "wxid_b(恢复数据)" }, Headers(Root(_package, TreeNodeType.AppNode, Beta)));
+        Assert.Same(otherFriend, Node(Root(_package, TreeNodeType.AppNode, Beta), "wxid_b", "通讯录", "好友").DataContext.Get<Friend>().Single());
+        Assert.Equal(new[] { "wxid_me" }, Headers(Root(_package, TreeNodeType.CloudBillNode, App)));
+        Assert.Equal(new[] { "wxid_b" }, Headers(Root(_package, TreeNodeType.CloudBillNode, Beta)));
         var account = Account();
         Assert.Same(_me, Node(account, "账号信息").DataContext.Get<UserAccount>().Single());
         Assert.Same(friend, Node(account, "通讯录", "好友").DataContext.Get<Friend>().Single());
         Assert.Single(Node(account, "登录设备").DataContext.Get<LoginDevice>());
         Assert.Single(Node(account, "收藏记录").DataContext.Get<Favorites>());
+        Assert.Single(Node(account, "搜索记录").DataContext.Get<SearchRecord>());
         Assert.Single(Node(account, "聊天记录", "好友聊天", "~f10").DataContext.Get<FriendMessage>());
     }
 
@@ -144,7 +153,8 @@ public class ModuleTests
         var group = new Group { SourceApp = App, AppUserAccount = _me, ModelID = 20, UIName = "Team", IsSave = true, Members = { new GroupMember { User = friend } } };
         Send(module, _package, _me);
         Send(module, _package, friend, group, Say(friend), new GroupMessage { SourceApp = App, AppUserAccount = _me, Group = group, Sender = friend },
-            new FriendGroup { SourceApp = App, AppUserAccount = _me, Name = "tag", Friends = { friend } }, new LoginDevice { SourceApp = App, AppUserAccount = _me });
+            new FriendGroup { SourceApp = App, AppUserAccount = _me, Name = "tag", Friends = { friend } }, new LoginDevice { SourceApp = App, AppUserAccount = _me },
+            new SearchRecord { SourceApp = App, AppUserAccount = _me }, new Story { SourceApp = App, AppUserAccount = _me, Sender = friend });
 
         var checkedNodes = 0;
         Account().ForEach(node =>
@@ -157,7 +167,8 @@ public class ModuleTests
                 foreach (var column in columns)
                     Assert.True(Readable(item, column.Path), $"{node.Header}: {column.Path} on {item.GetType().Name}");
         }, true);
-        Assert.True(checkedNodes >= 10);
+        Assert.True(checkedNodes >= 13);
+        Assert.Single(Node(Account(), "时刻").DataContext.Get<Story>());
 
         var chats = Node(Account(), "聊天记录", "好友聊天");
         ((TableViewService)chats.ViewService).DoubleClickCommand.Execute((CommandType.DoubleClick, chats, chats.DataContext.Get<Chat>().Single()));

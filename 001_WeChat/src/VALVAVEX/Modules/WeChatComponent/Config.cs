@@ -145,7 +145,7 @@ namespace VALVAVEX.Modules.WeChatComponent
                 }),
                 ["SearchRecord"]=new TreeNodeStore(()=>new TreeNode("搜索记录",ResType.SearchRecord)
                 {
-                    ViewService = WeChatViewConfig.WeFavoritesViewConfig
+                    ViewService = WeChatViewConfig.SearchViewConfig
                 }),
                 ["Story"]=new TreeNodeStore(()=>new TreeNode("时刻",ResType.Pyq)
                 {

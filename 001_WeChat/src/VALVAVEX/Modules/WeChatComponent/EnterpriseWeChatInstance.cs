@@ -84,7 +84,7 @@ namespace VALVAVEX.Modules.WeChatComponent
                     _userAccounts.Add(o);
                 }
             }
-            // Every user instance receives the whole batch. Each instance's
+            // Every user instance receives the app's whole group. Each instance's
             // RootNodeInstance.Process decides what belongs to it.
             lock (_userAccountInstances)
             {

@@ -131,8 +131,8 @@ namespace VALVAVEX.Modules.WeChatComponent
                     _userAccounts.Add(userinstance);
                 }
             }
-            // Every account instance receives the whole batch along with its type, not just the
-            // records of its own account.
+            // Every account instance receives the app's whole group along with its type, not just
+            // the records of its own account.
             lock (_userAccountInstances)
             {
                 foreach (var _accountInstance in _userAccountInstances)
@@ -141,7 +141,7 @@ namespace VALVAVEX.Modules.WeChatComponent
             lock (_userAccountDeleteFtsInstances)
                 foreach (var _deleteFtsInstance in _userAccountDeleteFtsInstances)
                     _deleteFtsInstance.RootNodeInstance.Process(models, type);
-            // Bills are offered every batch together with its category and type.
+            // Bills are offered every group together with its category and type.
             _cloudBillCompont.LoadModelsByType(models, categories, type, package);
         }
     }
@@ -156,14 +156,13 @@ namespace VALVAVEX.Modules.WeChatComponent
         }
         public override void NotifyData(CasePackage package, PA.InfraLib.DescripCategories categories, List<PA.InfraLib.Interface.IModel> models, Type type)
         {
-            // Records are grouped by source app to pick the app instance, but each instance is
-            // passed the full models list, not just its group.
+            // Records are grouped by source app; each app instance is passed only its own group.
             var pgroups = models.GroupBy(o => o.SourceApp);
             foreach (var group in pgroups)
             {
                 if (string.IsNullOrEmpty(group.Key))
                     continue;
-                GetWeChatInstance(group.Key, package).NotifyData(models, categories, type, package, group.Key);
+                GetWeChatInstance(group.Key, package).NotifyData(group.ToList(), categories, type, package, group.Key);
             }
         }
 

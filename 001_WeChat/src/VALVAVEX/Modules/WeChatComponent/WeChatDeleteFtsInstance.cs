@@ -211,7 +211,7 @@ namespace VALVAVEX.Modules.WeChatComponent
                 //搜索记录
                 new TreeNodeInstance(@"搜索记录", ResType.UI_ICO_SEARCH, WeChatViewConfig.SearchViewConfig)
                 {
-                    DataProcAction = DataProcFactory.Default<SearchRecord>(package, (o) => o.AppUserAccount == UserAccount && (o.IsFromFTS|| o.Deleted== PA.InfraLib.Files.DeletedState.Restore), store["Account"]["SearchRecord"], id + @"收藏记录")
+                    DataProcAction = DataProcFactory.Default<SearchRecord>(package, (o) => o.AppUserAccount == UserAccount && (o.IsFromFTS|| o.Deleted== PA.InfraLib.Files.DeletedState.Restore), store["Account"]["SearchRecord"], id + @"搜索记录")
                 },
                 //时刻
                 new TreeNodeInstance(@"时刻",ResType.UI_ICO_FACE_BOOK,WeChatViewConfig.WeDynamicViewConfig)

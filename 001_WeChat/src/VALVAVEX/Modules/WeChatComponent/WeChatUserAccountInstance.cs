@@ -115,7 +115,7 @@ namespace VALVAVEX.Modules.WeChatComponent
             //收藏记录
             root.Add(new TreeNodeInstance("收藏记录", ResType.文件, WeChatViewConfig.WeFavoritesViewConfig) { DataProcAction = DataProcFactory.Default<Favorites>(package, r => r.AppUserAccount == this.UserAccount, store["Account"]["Favorites"], id+"收藏记录") });
             //搜索记录
-            root.Add(new TreeNodeInstance("搜索记录", ResType.Weixin本地搜索, WeChatViewConfig.SearchViewConfig) { DataProcAction = DataProcFactory.Default<SearchRecord>(package, r => r.AppUserAccount == this.UserAccount, store["Account"]["SearchRecord"], id + "收藏记录") });
+            root.Add(new TreeNodeInstance("搜索记录", ResType.Weixin本地搜索, WeChatViewConfig.SearchViewConfig) { DataProcAction = DataProcFactory.Default<SearchRecord>(package, r => r.AppUserAccount == this.UserAccount, store["Account"]["SearchRecord"], id + "搜索记录") });
             //时刻
             root.Add(new TreeNodeInstance("时刻", ResType.Weixin朋友圈, WeChatViewConfig.WeDynamicViewConfig) { DataProcAction = DataProcFactory.Default<Story>(package, r => r.AppUserAccount == this.UserAccount, store["Account"]["Story"], id+"时刻") });
 

@@ -43,7 +43,7 @@ namespace VALVAVEX.Modules.WeChatComponent.EnterpriseWeChat
                 if (string.IsNullOrEmpty(group.Key))
                     continue;
 
-                GetWeChatInstance(group.Key, package).NotifyData(models, categories, type, package, group.Key);
+                GetWeChatInstance(group.Key, package).NotifyData(group.ToList(), categories, type, package, group.Key);
             }
         }
 
