@@ -115,7 +115,7 @@ namespace PA.InfraLib.ModelsV2.Base.Content
 
     public class MessageContent { }
     public class FileValue { public string FileName { get; set; } public FileNode FilePathNode { get; set; } public string MimeType { get; set; } public string UIFilePathNode { get; set; } }
-    public class LinkValue { public string Description { get; set; } public string Title { get; set; } }
+    public class LinkValue { public string Description { get; set; } public string Title { get; set; } public FileNode FilePathNode { get; set; } public string UIFilePathNode { get; set; } }
     public class TransferValue { public string MoneyOfString { get; set; } public string Remark { get; set; } public string Title { get; set; } }
     public class AttachmentContent : MessageContent { public FileValue Value { get; set; } }
     public class AudioContent : MessageContent { public FileValue Value { get; set; } }
@@ -300,7 +300,7 @@ namespace PA.InfraLib.ModelsV2.IM.WeChat
         public int ReadCount { get; set; }
     }
 
-    public class BusinessCard { public string Account { get; set; } public string Gender { get; set; } public string NickName { get; set; } public string Region { get; set; } public string Signature { get; set; } }
+    public class BusinessCard { public string Account { get; set; } public FileNode HeadPortraitNode { get; set; } public string Gender { get; set; } public string NickName { get; set; } public string Region { get; set; } public string Signature { get; set; } }
 }
 
 namespace PA.InfraLib.ModelsV2.IM.WeChat.CSharp

@@ -5,6 +5,7 @@ using PA.InfraLib.Data;
 using PA.InfraLib.Files;
 using PA.InfraLib.Interface;
 using PA.InfraLib.ModelsV2.Base;
+using PA.InfraLib.ModelsV2.Base.Content;
 using PA.InfraLib.ModelsV2.IM;
 using PA.InfraLib.ModelsV2.IM.WeChat;
 using PA.InfraLib.ModelsV2.IM.WeChat.CSharp;
@@ -18,6 +19,7 @@ using VALVAVEX.ModuleCommon.ViewServices;
 using VALVAVEX.Modules.WeChatComponent;
 using VALVAVEX.Modules.WeChatComponent.EnterpriseWeChat;
 using Xunit;
+using Dynamic = PA.InfraLib.ModelsV2.IM.WeChat.Dynamic;
 using Group = PA.InfraLib.ModelsV2.IM.WeChat.Group;
 
 public class ModuleTests
@@ -55,8 +57,8 @@ public class ModuleTests
     static TreeNode Root(CasePackage package, TreeNodeType type, string key) => NodeService.GetInstance().Find(package, type, key, null);
     TreeNode Account(string header = "Me(wxid_me)") => Node(Root(_package, TreeNodeType.AppNode, App), header);
     Friend NewFriend(long id, FriendType type = FriendType.Friend) => new Friend { SourceApp = App, AppUserAccount = _me, ModelID = id, NickName = "f" + id, Type = type };
-    FriendMessage Say(Friend friend, DeletedState deleted = DeletedState.Normal, bool fts = false) =>
-        new FriendMessage { SourceApp = App, AppUserAccount = _me, Friend = friend, Sender = friend, Deleted = deleted, IsFromFTS = fts };
+    FriendMessage Say(Friend friend, DeletedState deleted = DeletedState.Normal, bool fts = false, MessageContent content = null) =>
+        new FriendMessage { SourceApp = App, AppUserAccount = _me, Friend = friend, Sender = friend, Deleted = deleted, IsFromFTS = fts, Content = content };
 
     [Fact]
     public void M1_WeChatTreeFilesEachAppsAccountsAndRecords()
@@ -90,12 +92,16 @@ public class ModuleTests
         var module = new WeChatModule();
         var friend = NewFriend(10);
         Send(module, _package, _me);
-        Send(module, _package, friend, Say(friend), Say(friend, fts: true), Say(friend, DeletedState.Restore));
+        var mine = new Dynamic { SourceApp = App, AppUserAccount = _me, Sender = _me, IsFromFTS = true };
+        var othersLiked = new Dynamic { SourceApp = App, AppUserAccount = new UserAccount(), IsFromFTS = true, Likers = { new Liker { Sender = _me } } };
+        Send(module, _package, friend, Say(friend), Say(friend, fts: true), Say(friend, DeletedState.Restore), mine, othersLiked);
 
         Assert.Equal(3, Node(Account(), "聊天记录", "好友聊天", "~f10").DataContext.Get<FriendMessage>().Count());
         var recovered = Account("Me(wxid_me)(恢复数据)");
         Assert.Equal(2, Node(recovered, "聊天记录", "好友聊天", "~f10").DataContext.Get<FriendMessage>().Count());
         Assert.DoesNotContain("通讯录", Headers(recovered));
+        Assert.Same(mine, Node(recovered, "动态", "与我相关").DataContext.Get<Dynamic>().Single());
+        Assert.Same(mine, Node(Account(), "动态", "与我相关").DataContext.Get<Dynamic>().Single());
     }
 
     [Fact]
@@ -154,7 +160,8 @@ public class ModuleTests
         Send(module, _package, _me);
         Send(module, _package, friend, group, Say(friend), new GroupMessage { SourceApp = App, AppUserAccount = _me, Group = group, Sender = friend },
             new FriendGroup { SourceApp = App, AppUserAccount = _me, Name = "tag", Friends = { friend } }, new LoginDevice { SourceApp = App, AppUserAccount = _me },
-            new SearchRecord { SourceApp = App, AppUserAccount = _me }, new Story { SourceApp = App, AppUserAccount = _me, Sender = friend });
+            new SearchRecord { SourceApp = App, AppUserAccount = _me }, new Story { SourceApp = App, AppUserAccount = _me, Sender = friend },
+            Say(friend, content: new LinkContent { Value = new LinkValue() }), Say(friend, content: new BusinessCardContent { Value = new BusinessCard() }));
 
         var checkedNodes = 0;
         Account().ForEach(node =>
@@ -163,9 +170,10 @@ public class ModuleTests
             var items = node.DataContext.Get<object>().ToList();
             if (columns == null || items.Count == 0) return;
             checkedNodes++;
+            Assert.Equal(columns.Count, columns.Select(o => o.Path).Distinct().Count());
             foreach (var item in items)
                 foreach (var column in columns)
-                    Assert.True(Readable(item, column.Path), $"{node.Header}: {column.Path} on {item.GetType().Name}");
+                    Assert.True(Readable(item, column.Path, column is TableImageColumn ? typeof(FileNode) : null), $"{node.Header}: {column.Path} on {item.GetType().Name}");
         }, true);
         Assert.True(checkedNodes >= 13);
         Assert.Single(Node(Account(), "时刻").DataContext.Get<Story>());
@@ -178,16 +186,18 @@ public class ModuleTests
         Assert.Same(Node(groups, "~Team"), RegionService.GetInstance().Current);
     }
 
-    static bool Readable(object item, string path)
+    // An image column's path must end at a file.
+    static bool Readable(object item, string path, Type last = null)
     {
+        System.Reflection.PropertyInfo property = null;
         foreach (var name in path.Split('.'))
         {
             if (item == null) return true;
-            var property = item.GetType().GetProperty(name);
+            property = item.GetType().GetProperty(name);
             if (property == null) return false;
             item = property.GetValue(item);
         }
-        return true;
+        return last == null || property.PropertyType == last;
     }
 
     [Fact]
@@ -244,6 +254,7 @@ public class ModuleTests
         Assert.Equal((4, 2), (chat.MessageCount, chat.MessageDeletedCount));
         var groupChat = Node(Account(), "聊天记录", "群组聊天").DataContext.Get<Chat>().Single();
         Assert.Equal((3, 1), (groupChat.MessageCount, groupChat.MessageDeletedCount));
+        Assert.Equal((ChatType.Friend, ChatType.Group), (chat.Type, groupChat.Type));
         Assert.Equal(new object[] { chat, groupChat }, _package.ToSharedPackage().GetStorageProvider().GetTableProvider(typeof(Chat)).Rows);
     }
 }

@@ -73,7 +73,7 @@ Public Class CustomerTests
     End Sub
 
     <Fact>
-    Public Sub MobileNumbers_RegisterTakes13Numbers_RegisterPhoneAny1Numbers()
+    Public Sub MobileNumbers_BothPagesTakeAny1Numbers()
         Dim b As New Browser
         b.Get("common/register.aspx?id=" & Uri.EscapeDataString(DES.Encrypt(NewOpenId())))
         b.PostBack(F("txt_mobile_no", "", "btn_register", "绑定"))
@@ -82,6 +82,8 @@ Public Class CustomerTests
             b.PostBack(F("txt_mobile_no", bad, "btn_register", "绑定"))
             Assert.Contains("请填写正确的手机号", b.Body)
         Next
+        b.PostBack(F("txt_mobile_no", "15912345678", "btn_register", "绑定"))
+        Assert.Contains("成功绑定手机号码和微信号", b.Alerts())
         b = SignIn("common/register_phone.aspx", NewOpenId())
         b.PostBack(F("txt_mobile_no", "2591234567", "btn_register", "绑定"))
         Assert.Contains("请填写正确的手机号", b.Body)
@@ -152,12 +154,13 @@ Public Class CustomerTests
         Assert.Contains("充电到八成即可。", b.Body)
         Assert.Contains("redirect?url=https%3a%2f%2fwww.example.com%2ftips%2fbattery", b.Body)
         b.PostBack(F("btn_back", "返回列表"))
+        Assert.Equal("u1", DES.Decrypt(Uri.UnescapeDataString(Regex.Match(b.Location, "userid=([^&]*)").Groups(1).Value)))
         b.Follow()
         Assert.Contains("屏幕清洁技巧</a>", b.Body)
     End Sub
 
     <Fact>
-    Public Sub NewsList_AMangledQueryValue_IsLoggedNotAnError()
+    Public Sub NewsPages_AMangledQueryValue_IsLoggedNotShown()
         Dim folder = Path.Combine(Browser.RunFolder, "..", "001_WeChat", "src", "WeChat", "files", "Log")
         Dim logs = Function() If(Directory.Exists(folder), Directory.GetFiles(folder, "Log_*.txt"), New String() {})
         Dim before = logs()
@@ -165,6 +168,9 @@ Public Class CustomerTests
         b.Get("common/news_list.aspx?type=x")
         Assert.Equal(200, b.Status)
         Assert.Contains(logs().Except(before), Function(l) File.ReadAllText(l).Contains("news_list"))
+        b.Get("common/news_detail.aspx?key=x")
+        Assert.DoesNotContain("Exception", b.Body)
+        Assert.Contains(logs().Except(before), Function(l) File.ReadAllText(l).Contains("news_detail"))
     End Sub
 
     Private Shared Function PayParam(ByVal body As String) As Dictionary(Of String, String)

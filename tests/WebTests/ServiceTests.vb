@@ -11,6 +11,7 @@ Public Class ServiceTests
         request.ContentType = "text/xml; charset=utf-8"
         request.Headers("SOAPAction") = """http://tempuri.org/" & method & """"
         request.ServicePoint.BindIPEndPointDelegate = Function(sp, remote, retry) New IPEndPoint(IPAddress.Parse(from), 0)
+        request.ConnectionGroupName = from
         request.KeepAlive = False
         Dim data = Encoding.UTF8.GetBytes(envelope)
         Using s = request.GetRequestStream()
@@ -34,6 +35,7 @@ Public Class ServiceTests
     <Fact>
     Public Sub SendByWechatId_AnswersThePlatformsError()
         Assert.StartsWith("err@发送失败:", Soap("SendByWechatId", "<str_wechat_id>oSomeone</str_wechat_id><str_content></str_content>"))
+        Assert.Equal("err@IP 127.0.0.2 没有权限", Soap("SendByWechatId", "<str_wechat_id>oSomeone</str_wechat_id><str_content>x</str_content>", "127.0.0.2"))
     End Sub
 
     <Fact>
@@ -43,6 +45,6 @@ Public Class ServiceTests
         File.WriteAllText(Path.Combine(folder, "report_t.txt"), "a,b")
         Dim b As New Browser
         Assert.Equal("a,b", b.Get("common/download.aspx?path=../files/export/report_t.txt"))
-        Assert.StartsWith("attachment;", b.Headers("Content-Disposition"))
+        Assert.Equal("attachment;filename=report_t.txt", b.Headers("Content-Disposition"))
     End Sub
 End Class

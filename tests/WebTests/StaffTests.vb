@@ -95,11 +95,12 @@ Public Class StaffTests
         Next
     End Sub
 
-    ''' <summary>The mobile app's log-in: the token "id/expiry" in Password_Encrypt_ASC's form (four hex digits a character).</summary>
-    Private Shared Function AppLogIn(ByVal expiry As DateTime) As Browser
+    ''' <summary>The mobile app's log-in: the token "id/expiry" in Password_Encrypt_ASC's form (four hex digits a character),
+    ''' posted from a page on the host that App_LoginIP names.</summary>
+    Private Shared Function AppLogIn(ByVal expiry As DateTime, Optional ByVal referer As String = "http://127.0.0.1/app/") As Browser
         Dim b As New Browser
         Dim token = String.Concat((("staff01/" & expiry.ToString("yyyy-MM-dd HH:mm:ss")).Select(Function(c) AscW(c).ToString("x4"))))
-        b.Send(Browser.Site & "login.aspx", "application/x-www-form-urlencoded", Encoding.UTF8.GetBytes("from=app&txt_UserID=" & WebUtility.UrlEncode(token)), New Dictionary(Of String, String) From {{"Referer", "http://app.example/"}})
+        b.Send(Browser.Site & "login.aspx", "application/x-www-form-urlencoded", Encoding.UTF8.GetBytes("from=app&txt_UserID=" & WebUtility.UrlEncode(token)), New Dictionary(Of String, String) From {{"Referer", referer}})
         Return b
     End Function
 
@@ -150,6 +151,8 @@ Public Class StaffTests
         Dim b = AppLogIn(Now.AddHours(1))
         Assert.Equal("/wechat/main.aspx", b.Location)
         Assert.Equal("请在APP界面重新登录，或者在此界面重新登录。", AppLogIn(Now.AddMinutes(-1)).Alerts())
+        ' a page of another host is not the app's
+        Assert.Null(AppLogIn(Now.AddHours(1), "http://app.example/").Location)
     End Sub
 
     <Fact>
@@ -174,6 +177,9 @@ Public Class StaffTests
         b.Get("login.aspx")
         b.PostBack(f)
         Assert.Equal("验证码错误!", b.Alerts())
+        ' the image is the whole answer: nothing follows the PNG's end
+        Dim png = New WebClient().DownloadData(Browser.Site & "common/verifycode/verifycode.aspx?spm=x")
+        Assert.Equal("IEND", Encoding.ASCII.GetString(png, png.Length - 8, 4))
     End Sub
 
     <Fact>
@@ -201,6 +207,7 @@ Public Class StaffTests
         Assert.Equal("已成功回复会员甲", b.Alerts())
         Assert.Contains(reply, b.Body)
         Assert.Contains("""touser"":""oVip0001"",""content"":""" & reply & """", Outbox())
+        Assert.Contains("&lt;i&gt;好的&lt;/i&gt;", b.Body)
         b.PostBack(Nothing, Target(b.Body, "其他客户留言"))
         b.PostBack(Nothing, Target(b.Body, "2"))
         Assert.Contains("屏幕碎了", b.Body)
@@ -296,6 +303,14 @@ Public Class StaffTests
         Next
         LogIn(b, "lock01", Pwd)
         Assert.StartsWith("登录密码错误超过10次或者帐号未激活。", b.Alerts())
+        ' an administrator activates the account again: the failures before that count no more
+        Threading.Thread.Sleep(1100)
+        Using cn = comm_fun.get_cn()
+            cn.Open()
+            Call New SqlClient.SqlCommand("update wc_user set ur_active=1, UR_LAST_ACTIVE_DATE=GETDATE() where ur_user_id='lock01'", cn).ExecuteNonQuery()
+        End Using
+        LogIn(b, "lock01", Pwd)
+        Assert.Equal("/wechat/main.aspx", b.Location)
     End Sub
 
     <Fact>

@@ -64,7 +64,7 @@ Public Class DataBasic
         For i = 0 To carray.Length - 1
             rows = dt.Select("st_code='" & Replace(carray(i), "'", "''") & "'")
             If rows.Length > 0 Then
-                If i > 0 Then
+                If sb.Length > 0 Then
                     sb.Append(",")
                 End If
                 sb.Append(rows(0)("st_desc"))

@@ -109,10 +109,10 @@ Public Class Navigate
                 Dim lnk As LinkButton = item.FindControl("lnk")
                 lnk.ForeColor = Drawing.Color.Black
                 Dim panel_id As String = lnk.CommandArgument '隐藏所有的panel
-                ' Panel IDs are looked up on the page, not inside this control. If an ID is not
-                ' found there, the exception stops the handler before any event is raised.
+                ' Panel IDs are looked up on the page, not inside this control. An ID not found
+                ' there is skipped, and the events below are still raised.
                 Dim div_p As System.Web.UI.Control = Me.Page.FindControl(panel_id)
-                div_p.Visible = False
+                If div_p IsNot Nothing Then div_p.Visible = False
 
             Next
 
@@ -127,7 +127,7 @@ Public Class Navigate
             lnk1.ForeColor = Drawing.Color.White
             Dim panel_id_s As String = lnk1.CommandArgument '显示当前的panel
             Dim div_p1 As System.Web.UI.Control = Me.Page.FindControl(panel_id_s)
-            div_p1.Visible = True
+            If div_p1 IsNot Nothing Then div_p1.Visible = True
 
 
             ' One click raises three events in this order: panel ID, link text, then the hidden

@@ -58,7 +58,7 @@ Public Class WELRITRAErrorPage
 
     Private Function ResolveUrl(str_url As String) As String
 
-        Dim handlerPage As Page = CType(Context.CurrentHandler, Page)
+        Dim handlerPage As Page = TryCast(Context.CurrentHandler, Page)
 
         If (handlerPage Is Nothing) Then
             ' Without a Page handler, "~" becomes ".." as a relative path, e.g.
@@ -78,10 +78,11 @@ Public Class WELRITRAErrorPage
             Context.Response.Write(s)
         Next
 
-        ' Ends the response here, so later handler output is not added after this page.
-        Context.Response.End()
-
+        ' The error is cleared first, because ending the response stops this thread; no later
+        ' handler output is added after this page.
         Context.Server.ClearError()
+
+        Context.Response.End()
     End Sub
 
 End Class

@@ -124,7 +124,9 @@ Public Class apple_battery
         If HttpContext.Current.Cache("apple") Is Nothing Then
             comm_fun.UpdateAppleCache()
         End If
-        Dim dt As DataTable = HttpContext.Current.Cache("apple")
+        ' A copy of the cached table, so that the distances of this request are not written into
+        ' the table other requests read.
+        Dim dt As DataTable = CType(HttpContext.Current.Cache("apple"), DataTable).Copy()
         Dim dt_result As DataTable = dt.Clone
         ' Starting value larger than any possible squared degree difference, which is at most 180²
         ' + 360² = 162000.
@@ -137,7 +139,7 @@ Public Class apple_battery
             ' stores, and squaring keeps the order. For example, a = 0.03 and b = 0.04 give
             ' 0.0025.
             Dim _distance As Double = Math.Pow(a, 2) + Math.Pow(b, 2)
-            ' This writes into the cached table shared by all requests. The sort in dt.Select
+            ' This writes into this request's copy of the cached table. The sort in dt.Select
             ' below depends on the values written here on this call.
             _row("distance") = _distance
             If _distance < _min Then
@@ -222,6 +224,10 @@ Public Class apple_battery
             ' A store picked by city is added to the nearby list only once, so picking it again
             ' does not duplicate it.
             If rbl_center.Items.FindByValue(ddl_center.SelectedValue) Is Nothing Then
+                ' Reloads the store table if the cache has been emptied since the city was picked.
+                If HttpContext.Current.Cache("apple") Is Nothing Then
+                    comm_fun.UpdateAppleCache()
+                End If
                 Dim dt As DataTable = HttpContext.Current.Cache("apple")
                 ' Takes the first match for the chosen code.
                 Dim row As DataRow = dt.Select(String.Format("ce_code='{0}'", ddl_center.SelectedValue))(0)
@@ -239,9 +245,9 @@ Public Class apple_battery
         ddl_center.Items.Clear()
         Dim dt As DataTable = HttpContext.Current.Cache("apple")
         If Not dt Is Nothing Then
-            ' The default view is used here only to test whether the city has any rows.
-            dt.DefaultView.RowFilter = "city='" & ddl_city.SelectedValue & "'"
-            If dt.DefaultView.Count > 0 Then
+            ' A view of this request's own is used here only to test whether the city has any rows.
+            Dim dv As New DataView(dt, "city='" & ddl_city.SelectedValue & "'", "", DataViewRowState.CurrentRows)
+            If dv.Count > 0 Then
                 Dim rows() As DataRow = dt.Select(String.Format("city='{0}'", ddl_city.SelectedValue))
                 For Each row As DataRow In rows
                     If row("main").ToString <> "" Then
@@ -327,7 +333,7 @@ Public Class apple_battery
                 Panel5.Visible = True
             End If
         Catch ex As Exception
-
+            lbl_mobiel_error.Text = "保存失败，请重试。"
         End Try
     End Sub
 

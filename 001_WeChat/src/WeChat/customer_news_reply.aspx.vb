@@ -188,9 +188,15 @@ Public Class customer_news_reply
                     Dim currentPage As Integer = dg.CurrentPageIndex
                     If dg.Equals(dgd_vip_customer) Then
                         dg.DataSource = comm_fun.GetDatatable(sql_vip, comm_fun.get_cn)
+                        Session("dt_vip") = dg.DataSource
                     ElseIf dg.Equals(dgd_general_customer) Then
                         dg.DataSource = comm_fun.GetDatatable(sql_general, comm_fun.get_cn)
+                        Session("dt_general") = dg.DataSource
                     End If
+                    ' Escaped as in Search, also for the later edit and cancel rebinds from the cache.
+                    For Each dr As DataRow In CType(dg.DataSource, DataTable).Rows
+                        dr("CM_CONTENT") = change_html(dr("CM_CONTENT").ToString())
+                    Next
                     ' The user stays on the page they replied from.
                     dg.CurrentPageIndex = currentPage
                     dg.DataBind()
@@ -261,8 +267,7 @@ Public Class customer_news_reply
             Response.Write(ex.ToString)
             comm_fun.mesbox(Me, "操作失败,请抓取画面与管理员联系")
         Finally
-            sqlcmd.Connection.Close()
-            sqlcmd.Connection.Dispose()
+            comm_fun.CloseConnection(sqlcmd.Connection)
         End Try
     End Sub
 

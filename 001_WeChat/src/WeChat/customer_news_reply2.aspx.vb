@@ -103,9 +103,12 @@ Partial Public Class customer_news_reply2
         cmd.Parameters.Add("@customerId", SqlDbType.VarChar).Value = customerId
         Dim dt As New DataTable()
         Dim da As New SqlDataAdapter(cmd)
-        da.Fill(dt)
-        cn.Close()
-        cn.Dispose()
+        Try
+            da.Fill(dt)
+        Finally
+            cn.Close()
+            cn.Dispose()
+        End Try
         Return dt
     End Function
 
@@ -158,7 +161,7 @@ Partial Public Class customer_news_reply2
     End Sub
 
     Protected Sub dgMsg_ItemCommand(source As Object, e As DataGridCommandEventArgs)
-
+        Dim cn As SqlConnection = Nothing
         Try
             If e.CommandName = "changeKeyMsg" Then
 
@@ -171,7 +174,7 @@ Partial Public Class customer_news_reply2
                 ' outer row.
                 Dim wechatId As String = CType(dg.Parent.FindControl("lblWechatId"), Label).Text
 
-                Dim cn As SqlConnection = comm_fun.get_cn()
+                cn = comm_fun.get_cn()
                 cn.Open()
                 Dim strSql As String = "UPDATE WC_CUSTOMER_MESSAGE SET CM_IS_KEY_MSG = @isKeyMsg where CM_ID = @cmId"
                 Dim cmd As New SqlCommand(strSql, cn)
@@ -190,6 +193,8 @@ Partial Public Class customer_news_reply2
         Catch ex As Exception
             Response.Write(ex.ToString())
             comm_fun.mesbox(Me, "操作失败,请抓取画面与管理员联系")
+        Finally
+            comm_fun.CloseConnection(cn)
         End Try
 
     End Sub
@@ -265,16 +270,17 @@ Partial Public Class customer_news_reply2
                 comm_fun.mesbox(Me, "请填写信息类型！")
                 Exit Sub
             End If
-            cn = comm_fun.get_cn()
-            cn.Open()
-            '回复后，添加数据到回复记录
-            UpdateReplyContent(cn, wechatId, cmId, content, str_cm_type)
-            cn.Close()
-            cn.Dispose()
             '发送微信消息
             Dim info As ErrorInfo = SendReplyContent(wechatId, content)
-            ' The platform reports success with errcode 0, compared here as text.
+            ' The platform reports success with errcode 0, compared here as text. The reply is
+            ' recorded only once the platform has accepted it.
             If info.errcode = "0" Then
+                cn = comm_fun.get_cn()
+                cn.Open()
+                '回复后，添加数据到回复记录
+                UpdateReplyContent(cn, wechatId, cmId, content, str_cm_type)
+                cn.Close()
+                cn.Dispose()
                 dg.EditItemIndex = -1
                 BindMsg(wechatId, dg, 0)
                 comm_fun.mesbox(Me, String.Format("已成功回复{0}", customerName))

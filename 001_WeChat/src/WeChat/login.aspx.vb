@@ -42,8 +42,10 @@ Partial Public Class login
                 strURLRefer = Request.ServerVariables("HTTP_REFERER").Trim().ToLower()
             End If
             If String.IsNullOrEmpty(strURL) = False Or String.IsNullOrEmpty(strIP) = False Then
-                If String.IsNullOrEmpty(strURLRefer) = False Then
-                    For i As Integer = 1 To Request.Form.Keys.Count - 1
+                ' The token is taken only from a page at the configured address (App_LoginURL) or host (App_LoginIP).
+                If (String.IsNullOrEmpty(strURL) = False AndAlso strURLRefer.StartsWith(strURL.Trim().ToLower())) Or _
+                   (String.IsNullOrEmpty(strIP) = False AndAlso Text.RegularExpressions.Regex.IsMatch(strURLRefer, "^https?://" & Text.RegularExpressions.Regex.Escape(strIP.Trim()) & "([:/]|$)")) Then
+                    For i As Integer = 0 To Request.Form.Keys.Count - 1
                         If Request.Form.Keys(i) = "txt_UserID" Then
                             RedirectLogin(Request.Form(i))
                             Return
@@ -284,6 +286,7 @@ Partial Public Class login
 
                 '#### 规定一个账号最多只能拿三次密码 ####
                 If Trim(str_email) = "" Then
+                    CloseConnection(Gobj_cn)
                     Gobj_cn = comm_fun.get_cn()
                     Gobj_cn.Open()
                     Dim Gstr_Mesbox As String = "你的E-mail设置有问题,请联系系统管理员!"
@@ -293,6 +296,7 @@ Partial Public Class login
                     mesbox(Me, Gstr_Mesbox)
                     Exit Sub
                 Else
+                    CloseConnection(Gobj_cn)
                     Gobj_cn = comm_fun.get_cn()
                     Gobj_cn.Open()
                     Dim Gstr_Mesbox As String = action("FORGET PWD", True, "", Gobj_cn)
@@ -360,7 +364,7 @@ Partial Public Class login
         Else
             Dim tmp_last_active_date As DateTime
             tmp_last_active_date = CDate(last_active_date)
-            If tmp_last_active_date.ToShortDateString < time_day Then
+            If tmp_last_active_date < CDate(time_day) Then
                 str_get_login_count = "select count(*) as login_count from WC_TRACE_LOG where tl_user_id=@user_id and tl_function='LOGIN' " & _
                                   "and tl_success=0 " & _
                                   "and tl_create_date>='" & time_day & "' and tl_remark not in ('User Inactive','Verify Code Error')"

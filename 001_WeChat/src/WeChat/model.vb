@@ -47,7 +47,7 @@ Public Class PostData
 End Class
 
 Public Class SendGroupMsg : Inherits ErrorInfo
-    Private msg_id As String = ""
+    Public msg_id As String = ""
 End Class
 
 Public Class Group : Inherits ErrorInfo

@@ -40,10 +40,13 @@ Public Class news_detail
             cmd.Connection.Open()
             Dim da As New SqlDataAdapter(cmd)
             Dim ds As New DataSet
-            da.Fill(ds)
+            Try
+                da.Fill(ds)
+            Finally
+                cmd.Connection.Close()
+                cmd.Connection.Dispose()
+            End Try
             Dim dt As DataTable = ds.Tables(0)
-            cmd.Connection.Close()
-            cmd.Connection.Dispose()
             ds.Dispose()
             da.Dispose()
 
@@ -74,8 +77,10 @@ Public Class news_detail
             End If
 
         Catch ex As Exception
-
-            Response.Write(ex.ToString)
+            ' The error goes to the log folder, not to the visitor.
+            Dim log_path As String = Server.MapPath("..") & "\files\Log\"
+            IO.Directory.CreateDirectory(log_path)
+            IO.File.WriteAllText(log_path & "Log_" & Format(Now, "yyyyMMdd_HHmmss_fff") & ".txt", ex.ToString)
 
         Finally
 

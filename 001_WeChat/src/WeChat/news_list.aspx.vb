@@ -64,14 +64,16 @@ Public Class news_list
         cmd.Connection = comm_fun.get_cn()
         cmd.Connection.Open()
 
-        cmd.Parameters.Add("@type", SqlDbType.VarChar).Value = type
-
         Dim da As New SqlDataAdapter(cmd)
         Dim ds As New DataSet
-        da.Fill(ds)
+        Try
+            cmd.Parameters.Add("@type", SqlDbType.VarChar).Value = type
+            da.Fill(ds)
+        Finally
+            cmd.Connection.Close()
+            cmd.Connection.Dispose()
+        End Try
         Dim dt As DataTable = ds.Tables(0)
-        cmd.Connection.Close()
-        cmd.Connection.Dispose()
         ds.Dispose()
         da.Dispose()
 
@@ -81,7 +83,7 @@ Public Class news_list
             For Each dr As DataRow In dt.Rows
 
                 Dim key As String = System.Web.HttpUtility.UrlEncode(DES.Encrypt(dr("AR_KEY").ToString))
-                dr("AR_LINK") = String.Format("<a href= " & " news_detail.aspx?key={0}&userid={1}&isVip={2}&type={3}>{4}</a>", key, System.Web.HttpUtility.UrlEncode(DES.Encrypt(userid_encrypt)), isVip, System.Web.HttpUtility.UrlEncode(DES.Encrypt(type)), dr("AR_TITLE").ToString)
+                dr("AR_LINK") = String.Format("<a href= " & " news_detail.aspx?key={0}&userid={1}&isVip={2}&type={3}>{4}</a>", key, userid_encrypt, isVip, System.Web.HttpUtility.UrlEncode(DES.Encrypt(type)), dr("AR_TITLE").ToString)
 
 
             Next

@@ -17,7 +17,10 @@ Public Class register
                 hf_wechat_id.Value = DES.Decrypt(Request.QueryString("id"))
             End If
         Catch ex As Exception
-            Response.Write(ex.ToString)
+            ' The error goes to the log folder, not to the visitor.
+            Dim log_path As String = Server.MapPath("..") & "\files\Log\"
+            IO.Directory.CreateDirectory(log_path)
+            IO.File.WriteAllText(log_path & "Log_" & Format(Now, "yyyyMMdd_HHmmss_fff") & ".txt", ex.ToString)
         End Try
      
     End Sub
@@ -34,7 +37,7 @@ Public Class register
                 Exit Sub
             End If
 
-            Dim reg As Regex = New Regex("^((\+86)|(86))?(13)\d{9}$")
+            Dim reg As Regex = New Regex("^((\+86)|(86))?(1)\d{10}$")
             Dim isok As Boolean = reg.IsMatch(txt_mobile_no.Text)
 
             If isok = False Then

@@ -74,6 +74,12 @@ Public Class send_msg
 
     <WebMethod()> _
     Public Function SendByWechatId(ByVal str_wechat_id As String, ByVal str_content As String) As String
+        If Not Gtest Then
+            Dim ip_err As String = IsValidIP()
+            If ip_err <> "" Then
+                Return "err@" & ip_err
+            End If
+        End If
         Dim wxid As String = str_wechat_id
         Dim token As String = GetToken()
         Dim para As String = GetJasonTxt(wxid, str_content)

@@ -109,7 +109,7 @@ Public Class test_html_pay
         Dim strXml As New StringBuilder(2048)
         strXml.AppendLine("<xml>")
         For Each item As KeyValuePair(Of String, String) In send_data
-            strXml.Append("<").Append(item.Key).Append(">").Append(item.Value).Append("</").Append(item.Key).AppendLine(">")
+            strXml.Append("<").Append(item.Key).Append(">").Append(System.Security.SecurityElement.Escape(item.Value)).Append("</").Append(item.Key).AppendLine(">")
         Next
         strXml.Append("<sign>").Append(temp_sign).AppendLine("</sign>")
         strXml.Append("</xml>")

@@ -65,24 +65,26 @@ Partial Public Class upload_image
         MiniImage(strImage, strToImage, 30, 30)
     End Sub
     Private Sub MiniImage(ByVal strSourceFileName As String, ByVal strDesFileName As String, ByVal intWidth As Integer, ByVal intHeight As Integer)
-        Dim strm As New FileStream(strSourceFileName, FileMode.Open)
-        Dim img As System.Drawing.Image = System.Drawing.Image.FromStream(strm)
-        Dim intOWidth As Integer = img.Width
-        Dim intOHeight As Integer = img.Height
-
-        ' Scales the shorter side to keep the aspect ratio within 30x30: a 600x400 source gives
-        ' 30x20, 400x600 gives 20x30, and a square stays 30x30.
-        If intOWidth > intOHeight Then
-            intHeight = CInt(intHeight * (intOHeight / intOWidth))
-        Else
-            intWidth = CInt(intWidth * (intOWidth / intOHeight))
-        End If
-        img = img.GetThumbnailImage(intWidth, intHeight, Nothing, System.IntPtr.Zero)
-        img.Save(strDesFileName)
-        img.Dispose()
         ' The stream is disposed only after the image, because an image from Image.FromStream
         ' needs its stream open while it is in use.
-        strm.Dispose()
+        Using strm As New FileStream(strSourceFileName, FileMode.Open)
+            Dim img As System.Drawing.Image = System.Drawing.Image.FromStream(strm)
+            Dim intOWidth As Integer = img.Width
+            Dim intOHeight As Integer = img.Height
+
+            ' Scales the shorter side to keep the aspect ratio within 30x30: a 600x400 source gives
+            ' 30x20, 400x600 gives 20x30, and a square stays 30x30.
+            If intOWidth > intOHeight Then
+                intHeight = CInt(intHeight * (intOHeight / intOWidth))
+            Else
+                intWidth = CInt(intWidth * (intOWidth / intOHeight))
+            End If
+            Dim thumbnail As System.Drawing.Image = img.GetThumbnailImage(intWidth, intHeight, Nothing, System.IntPtr.Zero)
+            img.Dispose()
+            img = thumbnail
+            img.Save(strDesFileName)
+            img.Dispose()
+        End Using
 
     End Sub
     Private Sub save_image_info(ByVal imageName As String, ByVal ai_name As String)
@@ -97,8 +99,11 @@ Partial Public Class upload_image
         cmd.CommandText = sql.ToString
         cmd.Connection = comm_fun.get_cn
         cmd.Connection.Open()
-        cmd.ExecuteNonQuery()
-        cmd.Connection.Dispose()
+        Try
+            cmd.ExecuteNonQuery()
+        Finally
+            cmd.Connection.Dispose()
+        End Try
     End Sub
     Private Sub BindImgs()
         Dim data As DataTable = GetData()
@@ -123,9 +128,13 @@ Partial Public Class upload_image
         sql.Append("select ''[img_src],* from [wc_article_image] order by ai_key desc")
         Dim cn As SqlConnection = comm_fun.get_cn
         cn.Open()
-        Dim dt As DataTable = comm_fun.GetDatatable(sql.ToString, cn)
-        cn.Close()
-        cn.Dispose()
+        Dim dt As DataTable
+        Try
+            dt = comm_fun.GetDatatable(sql.ToString, cn)
+        Finally
+            cn.Close()
+            cn.Dispose()
+        End Try
         If dt.Rows.Count > 0 Then
             For Each item As DataRow In dt.Rows
                 item("IMG_SRC") = String.Format("..\files\upload_image\{0}", item("AI_NAME").ToString())
@@ -179,8 +188,11 @@ Partial Public Class upload_image
                 cmd.CommandText = sql.ToString
                 cmd.Connection = comm_fun.get_cn
                 cmd.Connection.Open()
-                cmd.ExecuteNonQuery()
-                cmd.Connection.Dispose()
+                Try
+                    cmd.ExecuteNonQuery()
+                Finally
+                    cmd.Connection.Dispose()
+                End Try
 
                 ' BaseDirectory is the application root, the same folder that "..\files" reaches
                 ' from this page.
@@ -198,17 +210,10 @@ Partial Public Class upload_image
     End Sub
     Private Sub PageChange(ByVal sender As System.Object, ByVal e As System.Web.UI.WebControls.DataGridPageChangedEventArgs) Handles dgd_data.PageIndexChanged
         Try
-            Dim dt As DataTable = GetData()
-            If dt.Rows.Count > 0 Then
-                ' The data is queried again because the grid keeps no data source across
-                ' postbacks.
-                dgd_data.CurrentPageIndex = e.NewPageIndex
-                dgd_data.Visible = True
-                dgd_data.DataSource = dt
-                dgd_data.DataBind()
-            Else
-                dgd_data.Visible = False
-            End If
+            ' The data is queried again because the grid keeps no data source across
+            ' postbacks; BindImgs shows the thumbnails.
+            dgd_data.CurrentPageIndex = e.NewPageIndex
+            BindImgs()
         Catch ex As Exception
             Response.Write(ex.ToString)
             comm_fun.mesbox(Me, "Pagechange fail.please capture the screen then contact administrator")

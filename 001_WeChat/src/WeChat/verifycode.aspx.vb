@@ -52,8 +52,10 @@ Public Class VerifyCode
             Response.BinaryWrite(vim.ToArray)
 
             Response.End()
+        Catch ex As Threading.ThreadAbortException
+            ' Response.End above ends the request this way, after the image is sent.
         Catch ex As Exception
-            Response.Write(ex.ToString)
+            Response.StatusCode = 500
         End Try
     End Sub
 
@@ -62,13 +64,13 @@ Public Class VerifyCode
         ' Typographic format adds no padding. The 10x10 bitmap only supplies a Graphics to measure
         ' with, and the width is rounded to an Integer.
         Dim f_size As SizeF = New SizeF
-        Dim MyFont As Font = New Font(font_name, font_size)
         Dim myPoint = New PointF(0, 0)
         Dim myFormat As New StringFormat(StringFormat.GenericTypographic)
-        Dim atmpBit As Bitmap = New Bitmap(10, 10, Imaging.PixelFormat.Format32bppRgb)
-        Dim tmpDc As Graphics = Graphics.FromImage(atmpBit)
-
-        f_size = tmpDc.MeasureString(txt, MyFont, myPoint, myFormat)
+        Using MyFont As Font = New Font(font_name, font_size),
+              atmpBit As Bitmap = New Bitmap(10, 10, Imaging.PixelFormat.Format32bppRgb),
+              tmpDc As Graphics = Graphics.FromImage(atmpBit)
+            f_size = tmpDc.MeasureString(txt, MyFont, myPoint, myFormat)
+        End Using
         Return f_size.Width
     End Function
 
@@ -103,7 +105,9 @@ Public Class VerifyCode
         gj = rndGen.Next(255) Mod 128 + 128
         bk = rndGen.Next(255) Mod 128 + 128
         Graph = Graphics.FromImage(Bmp)
-        Graph.FillRectangle(New SolidBrush(Color.FromArgb(ri, gj, bk)), 0, 0, Bmp.Width, Bmp.Height)
+        Using bgBrush As New SolidBrush(Color.FromArgb(ri, gj, bk))
+            Graph.FillRectangle(bgBrush, 0, 0, Bmp.Width, Bmp.Height)
+        End Using
 
         'draw line
         Dim k As Integer
@@ -117,7 +121,9 @@ Public Class VerifyCode
             x2 = Bmp.Width * Rnd()
             y2 = Bmp.Height * Rnd()
             nPen = 1
-            Graph.DrawLine(New Pen(Brushes.Gray, nPen), x1, y1, x2, y2)
+            Using linePen As New Pen(Brushes.Gray, nPen)
+                Graph.DrawLine(linePen, x1, y1, x2, y2)
+            End Using
         Next
 
         'draw rect
@@ -129,7 +135,9 @@ Public Class VerifyCode
             ri = rndGen.Next(255) Mod 128 + 128
             gj = rndGen.Next(255) Mod 128 + 128
             bk = rndGen.Next(255) Mod 128 + 128
-            Graph.DrawRectangle(New Pen(Color.FromArgb(ri, gj, bk), nRect), x1, y1, 1, 1)
+            Using rectPen As New Pen(Color.FromArgb(ri, gj, bk), nRect)
+                Graph.DrawRectangle(rectPen, x1, y1, 1, 1)
+            End Using
         Next
 
         'draw string
@@ -179,14 +187,18 @@ Public Class VerifyCode
             by = Rnd() * 2
         End If
 
-        Bmp = TwistImage(Bmp, True, bx * -1, by * -1)
-        Bmp = TwistImage(Bmp, False, bx, by)
+        ' The drawn image and the first twist are released once the next image is made from them.
+        Graph.Dispose()
+        Dim twisted As Bitmap = TwistImage(Bmp, True, bx * -1, by * -1)
+        Bmp.Dispose()
+        Bmp = TwistImage(twisted, False, bx, by)
+        twisted.Dispose()
 
         im = New System.IO.MemoryStream
         Bmp.Save(im, System.Drawing.Imaging.ImageFormat.Png)
 
-        Graph.Dispose()
         Bmp.Dispose()
+        aFont.Dispose()
         CreateVerifyImage = im
     End Function
 

@@ -198,9 +198,9 @@ namespace VALVAVEX.Modules.WeChatComponent
                 //与我相关
                 new TreeNodeInstance(@"与我相关",ResType.UI_ICO_FACE_BOOK,WeChatViewConfig.WeDynamicViewConfig)
                 {
-                    DataProcAction = this.DynamicProc<PA.InfraLib.ModelsV2.IM.WeChat.Dynamic>(package, (o) => o.AppUserAccount == UserAccount && (o.IsFromFTS|| o.Deleted== PA.InfraLib.Files.DeletedState.Restore) && o.Sender?.Account == UserAccount.Account ||
+                    DataProcAction = this.DynamicProc<PA.InfraLib.ModelsV2.IM.WeChat.Dynamic>(package, (o) => o.AppUserAccount == UserAccount && (o.IsFromFTS|| o.Deleted== PA.InfraLib.Files.DeletedState.Restore) && (o.Sender?.Account == UserAccount.Account ||
                     o.Likers.Any(l=>l.Sender?.Account==UserAccount.Account && (o.IsFromFTS|| o.Deleted== PA.InfraLib.Files.DeletedState.Restore)) ||
-                    o.Comments.Any(c=> c.From?.Account==UserAccount.Account && (o.IsFromFTS|| o.Deleted== PA.InfraLib.Files.DeletedState.Restore) || c.To?.Account == UserAccount.Account) && (o.IsFromFTS|| o.Deleted== PA.InfraLib.Files.DeletedState.Restore),
+                    o.Comments.Any(c=> c.From?.Account==UserAccount.Account && (o.IsFromFTS|| o.Deleted== PA.InfraLib.Files.DeletedState.Restore) || c.To?.Account == UserAccount.Account)) && (o.IsFromFTS|| o.Deleted== PA.InfraLib.Files.DeletedState.Restore),
                     id,@"与我相关")
                 },
                 //收藏记录

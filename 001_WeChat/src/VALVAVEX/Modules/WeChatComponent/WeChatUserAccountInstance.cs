@@ -107,11 +107,11 @@ namespace VALVAVEX.Modules.WeChatComponent
             // with no sender therefore land here and never in "我的朋友圈". Posts of type Finder are
             // excluded exactly by type, so they appear only in the video-channel nodes below.
             root.Add(new TreeNodeInstance("好友朋友圈", ResType.Weixin朋友圈, WeChatViewConfig.WeDynamicViewConfig) { DataProcAction = this.DynamicProc<Dynamic>(package, c => c.AppUserAccount == this.UserAccount && c.Sender?.Account != this.UserAccount.Account && c.GetType() != typeof(Finder), this.id, "好友朋友圈")});
-            // In C#, && binds tighter than ||. The AppUserAccount test therefore applies only to
-            // the first branch, and a post matches through a like or comment by this account
-            // wherever it belongs. The final Finder exclusion applies to the whole bracketed
-            // expression. Likers and Comments are enumerated directly, with no null check.
-            root.Add(new TreeNodeInstance("与我相关", ResType.Weixin朋友圈, WeChatViewConfig.WeDynamicViewConfig) { DataProcAction = this.DynamicProc<Dynamic>(package, c => (c.AppUserAccount == this.UserAccount && c.Sender?.Account == this.UserAccount.Account || c.Likers.Any(l=>l.Sender?.Account == this.UserAccount.Account) || c.Comments.Any(comment=> comment.From?.Account == this.UserAccount.Account || comment.To?.Account == this.UserAccount.Account)) && c.GetType() != typeof(Finder), this.id, "与我相关")});
+            // The AppUserAccount test applies to every branch: a post matches through this
+            // account's own post, like or comment only among this account's records. The final
+            // Finder exclusion applies to the whole expression. Likers and Comments are
+            // enumerated directly, with no null check.
+            root.Add(new TreeNodeInstance("与我相关", ResType.Weixin朋友圈, WeChatViewConfig.WeDynamicViewConfig) { DataProcAction = this.DynamicProc<Dynamic>(package, c => c.AppUserAccount == this.UserAccount && (c.Sender?.Account == this.UserAccount.Account || c.Likers.Any(l=>l.Sender?.Account == this.UserAccount.Account) || c.Comments.Any(comment=> comment.From?.Account == this.UserAccount.Account || comment.To?.Account == this.UserAccount.Account)) && c.GetType() != typeof(Finder), this.id, "与我相关")});
             //收藏记录
             root.Add(new TreeNodeInstance("收藏记录", ResType.文件, WeChatViewConfig.WeFavoritesViewConfig) { DataProcAction = DataProcFactory.Default<Favorites>(package, r => r.AppUserAccount == this.UserAccount, store["Account"]["Favorites"], id+"收藏记录") });
             //搜索记录

@@ -140,7 +140,7 @@ namespace VALVAVEX.Modules.WeChatComponent
 
                 view.Columns = new TableColumnCollection
                 {
-                    new TableImageColumn("昵称",-2,P.Path<FriendRequest>(o=>o.Friend.HeadPortraitNode)),
+                    new TableImageColumn("头像",-2,P.Path<FriendRequest>(o=>o.Friend.HeadPortraitNode)),
                     new TableColumn("昵称",70,P.Path<FriendRequest>(o=>o.Friend.NickName)),
                     new TableColumn("账号",70,P.Path<FriendRequest>(o=>o.Friend.Account)),
                     new TableColumn("好友请求内容",55,P.Path<FriendRequest>(o=>o.Content)),
@@ -815,7 +815,7 @@ namespace VALVAVEX.Modules.WeChatComponent
                 view.Columns = new TableColumnCollection
                 {
                     new TableColumn("账号",100,P.Path<Message,BusinessCardContent>(o=>o.Content,o=>o.Value.Account)),
-                    new TableImageColumn("头像",100,P.Path<Message,BusinessCardContent>(o=>o.Content,o=>o.Value.Account)),
+                    new TableImageColumn("头像",100,P.Path<Message,BusinessCardContent>(o=>o.Content,o=>o.Value.HeadPortraitNode)),
                     new TableColumn("昵称",100,P.Path<Message,BusinessCardContent>(o=>o.Content,o=>o.Value.NickName)),
                     new TableColumn("性别",100,P.Path<Message,BusinessCardContent>(o=>o.Content,o=>o.Value.Gender)),
                     new TableColumn("地区",100,P.Path<Message,BusinessCardContent,BusinessCard>(o=>o.Content,o=>o.Value,o=>o.Region)),
@@ -852,8 +852,8 @@ namespace VALVAVEX.Modules.WeChatComponent
                 {
                     new TableColumn("标题",-1,P.Path<Message,LinkContent>(o=>o.Content,o=>o.Value.Title)),
                     new TableColumn("描述",-1,P.Path<Message,LinkContent>(o=>o.Content,o=>o.Value.Description)),
-                    new TableColumn("文件路径",-1,P.Path<Message,LinkContent>(o=>o.Content,o=>o.Value.Title)),
-                    new TableImageColumn("链接图片",-1,P.Path<Message,LinkContent>(o=>o.Content,o=>o.Value.Title))
+                    new TableColumn("文件路径",-1,P.Path<Message,LinkContent>(o=>o.Content,o=>o.Value.UIFilePathNode)),
+                    new TableImageColumn("链接图片",-1,P.Path<Message,LinkContent>(o=>o.Content,o=>o.Value.FilePathNode))
 
                 }.SetOptions(o =>
                 {
