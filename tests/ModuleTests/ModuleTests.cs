@@ -61,7 +61,7 @@ public class ModuleTests
         new FriendMessage { SourceApp = App, AppUserAccount = _me, Friend = friend, Sender = friend, Deleted = deleted, IsFromFTS = fts, Content = content };
 
     [Fact]
-    public void M1_WeChatTreeFilesEachAppsAccountsAndRecords()
+    public void WeChatTreeFilesEachAppsAccountsAndRecords()
     {
         var module = new WeChatModule();
         var friend = NewFriend(10);
@@ -87,7 +87,7 @@ public class ModuleTests
     }
 
     [Fact]
-    public void M2_RecoveredTreeHoldsOnlyRecoveredRecords()
+    public void RecoveredTreeHoldsOnlyRecoveredRecords()
     {
         var module = new WeChatModule();
         var friend = NewFriend(10);
@@ -105,7 +105,7 @@ public class ModuleTests
     }
 
     [Fact]
-    public void M3_EnterpriseTree()
+    public void EnterpriseTree()
     {
         var module = new EnterpriseWeChatModule();
         var boss = new UserAccount { SourceApp = Work, Account = "zhang", ModelID = 2 };
@@ -124,7 +124,7 @@ public class ModuleTests
     }
 
     [Fact]
-    public void M4_SubscriptionNotesOneNodePerSourceApp()
+    public void SubscriptionNotesOneNodePerSourceApp()
     {
         var module = new CloudWeChatSubscription();
         Send(module, _package, new Note { SourceApp = App }, new Note(), new Note { SourceApp = "other" });
@@ -136,7 +136,7 @@ public class ModuleTests
     }
 
     [Fact]
-    public void M5_BillsByTimeAndMonthBillsByYear()
+    public void BillsByTimeAndMonthBillsByYear()
     {
         var module = new WeChatModule();
         BillRecord Bill(int day) => new BillRecord { SourceApp = App, AppUserAccount = _me, Timestamp = new DateTime(2023, 5, day) };
@@ -152,7 +152,7 @@ public class ModuleTests
     }
 
     [Fact]
-    public void M7_ViewsFitTheRecordsOfTheirNodesAndOpenDetails()
+    public void ViewsFitTheRecordsOfTheirNodesAndOpenDetails()
     {
         var module = new WeChatModule();
         var friend = NewFriend(10);

@@ -4,7 +4,7 @@ Imports System.Text
 Imports System.Text.RegularExpressions
 
 ''' <summary>
-''' The customer pages (C1–C6) on the started site. Sign-in goes through the platform stand-in, which
+''' The customer pages on the started site. Sign-in goes through the platform stand-in, which
 ''' signs in the openid written to run/platform/signin_openid.txt; the tests of this class run one at a time.
 ''' </summary>
 Public Class CustomerTests
@@ -44,7 +44,7 @@ Public Class CustomerTests
     End Function
 
     <Fact>
-    Public Sub C1_Register_BindsTheNumberToTheOpenIdOfTheLink()
+    Public Sub Register_BindsTheNumberToTheOpenIdOfTheLink()
         Dim id = NewOpenId()
         Dim b As New Browser
         b.Get("common/register.aspx?id=" & Uri.EscapeDataString(DES.Encrypt(id)))
@@ -57,7 +57,7 @@ Public Class CustomerTests
     End Sub
 
     <Fact>
-    Public Sub C2_RegisterPhone_BindsTheSignedInCustomer_ThenGoesToTheRepairStatus()
+    Public Sub RegisterPhone_BindsTheSignedInCustomer_ThenGoesToTheRepairStatus()
         Dim id = NewOpenId()
         Dim b = SignIn("common/register_phone.aspx", id)
         Assert.Equal(200, b.Status)
@@ -90,7 +90,7 @@ Public Class CustomerTests
     End Sub
 
     <Fact>
-    Public Sub C3_AppleBattery_EligibleSerial_NearestCentre_Booking()
+    Public Sub AppleBattery_EligibleSerial_NearestCentre_Booking()
         Dim b = SignIn("common/apple_battery.aspx", "oCustShanghai01")
         b.PostBack(F("txt_sn", "ABCQ5XYZGRYG", "btn_check_sn", "检查"))
         Assert.Matches("value=""SH02"" checked", b.Body)
@@ -141,7 +141,7 @@ Public Class CustomerTests
     End Sub
 
     <Fact>
-    Public Sub C4_C5_NewsList_PagesOfOneType_DetailWithItsLink_AndBack()
+    Public Sub NewsList_PagesOfOneType_DetailWithItsLink_AndBack()
         Dim b As New Browser
         b.Get("common/news_list.aspx?userId=" & Uri.EscapeDataString(DES.Encrypt("u1")) & "&type=" & Uri.EscapeDataString(DES.Encrypt("S")))
         Assert.Contains("屏幕清洁技巧</a>", b.Body)
@@ -179,7 +179,7 @@ Public Class CustomerTests
     End Function
 
     <Fact>
-    Public Sub C6_PayTest_OrdersForTheSignedInCustomer_AndSignsThePayParameters()
+    Public Sub PayTest_OrdersForTheSignedInCustomer_AndSignsThePayParameters()
         Dim b As New Browser
         b.Get("common/test_html_pay.aspx?total_fee=1")
         Assert.StartsWith("https://open.weixin.qq.com/connect/oauth2/authorize?appid=YOUR_APP_ID&", b.Location)

@@ -2,7 +2,7 @@ Imports System.IO
 Imports System.Net
 Imports System.Text
 
-''' <summary>send_msg.asmx (C7) and download.aspx (W9) on the started site.</summary>
+''' <summary>send_msg.asmx and download.aspx on the started site.</summary>
 Public Class ServiceTests
     Private Shared Function Soap(ByVal method As String, ByVal args As String, Optional ByVal from As String = "127.0.0.1") As String
         Dim envelope = "<?xml version=""1.0"" encoding=""utf-8""?><soap:Envelope xmlns:soap=""http://schemas.xmlsoap.org/soap/envelope/""><soap:Body><" & method & " xmlns=""http://tempuri.org/"">" & args & "</" & method & "></soap:Body></soap:Envelope>"

@@ -5,7 +5,7 @@ Imports System.Net
 Imports System.Text
 Imports System.Text.RegularExpressions
 
-''' <summary>The staff jobs W1-W8, W10, W11 on the started site as a person does them, then the rules they rest on.</summary>
+''' <summary>The staff pages on the started site as a person uses them, then the rules they rest on.</summary>
 Public Class StaffTests
     Private Const Pwd As String = "pass1234"
 
@@ -134,7 +134,7 @@ Public Class StaffTests
     End Function
 
     <Fact>
-    Public Sub W1_LogIn_LeadsToMainWithTheUsersCookies()
+    Public Sub LogIn_LeadsToMainWithTheUsersCookies()
         Dim b As New Browser
         LogIn(b, "nobody", Pwd)
         Assert.Equal("登陆失败,员工工号不存在!", b.Alerts())
@@ -147,7 +147,7 @@ Public Class StaffTests
     End Sub
 
     <Fact>
-    Public Sub W2_AppToken_LogsIn_AnExpiredOneIsTurnedAway()
+    Public Sub AppToken_LogsIn_AnExpiredOneIsTurnedAway()
         Dim b = AppLogIn(Now.AddHours(1))
         Assert.Equal("/wechat/main.aspx", b.Location)
         Assert.Equal("请在APP界面重新登录，或者在此界面重新登录。", AppLogIn(Now.AddMinutes(-1)).Alerts())
@@ -156,7 +156,7 @@ Public Class StaffTests
     End Sub
 
     <Fact>
-    Public Sub W3_ForgottenPassword_IsMailedToTheUser()
+    Public Sub ForgottenPassword_IsMailedToTheUser()
         Dim b As New Browser
         b.Get("login.aspx")
         b.PostBack(New Dictionary(Of String, String) From {{"txt_ID", "staff01"}, {"btn_forget_pwd", "忘记密码"}})
@@ -167,7 +167,7 @@ Public Class StaffTests
     End Sub
 
     <Fact>
-    Public Sub W4_CaptchaImage_ItsAnswerIsAcceptedOnce()
+    Public Sub CaptchaImage_ItsAnswerIsAcceptedOnce()
         Dim b As New Browser
         b.Get("login.aspx")
         Dim f = Captcha(b)
@@ -183,7 +183,7 @@ Public Class StaffTests
     End Sub
 
     <Fact>
-    Public Sub W5_Main_ShowsTheUserAndTheStaffPages()
+    Public Sub Main_ShowsTheUserAndTheStaffPages()
         Dim b = AppLogIn(Now.AddHours(1))
         b.Get("main.aspx")
         Assert.Contains(">王五</span>", b.Body)
@@ -193,7 +193,7 @@ Public Class StaffTests
     End Sub
 
     <Fact>
-    Public Sub W6_CustomerNewsReply_RepliesDeletesAndPages()
+    Public Sub CustomerNewsReply_RepliesDeletesAndPages()
         Dim b = AppLogIn(Now.AddHours(1))
         b.Get("common/customer_news_reply.aspx")
         b.PostBack(Nothing, Target(b.Body, "回复", "电池什么时候能换好?"))
@@ -217,7 +217,7 @@ Public Class StaffTests
     End Sub
 
     <Fact>
-    Public Sub W7_CustomerNewsReply2_RepliesWithAType_MarksDeletesAndPages()
+    Public Sub CustomerNewsReply2_RepliesWithAType_MarksDeletesAndPages()
         Dim b = AppLogIn(Now.AddHours(1))
         b.Get("common/customer_news_reply2.aspx")
         Assert.DoesNotContain("电池什么时候能换好?", b.Body)
@@ -249,7 +249,7 @@ Public Class StaffTests
     End Sub
 
     <Fact>
-    Public Sub W8_UploadImage_SavesWithAThumbnail_DeletesAndPages()
+    Public Sub UploadImage_SavesWithAThumbnail_DeletesAndPages()
         Dim b = AppLogIn(Now.AddHours(1))
         b.Get("common/upload_Image.aspx")
         For i = 1 To 6
@@ -275,7 +275,7 @@ Public Class StaffTests
     End Sub
 
     <Fact>
-    Public Sub W10_TitleShowsTheUser_TabsShowTheirPanel()
+    Public Sub TitleShowsTheUser_TabsShowTheirPanel()
         Dim b = AppLogIn(Now.AddHours(1))
         b.Get("common/customer_news_reply2.aspx")
         Assert.Contains("title1_lbl_user_name"">王五<", b.Body)
@@ -286,7 +286,7 @@ Public Class StaffTests
     End Sub
 
     <Fact>
-    Public Sub W11_UnsafeInput_ShowsTheErrorPage()
+    Public Sub UnsafeInput_ShowsTheErrorPage()
         Dim b As New Browser
         b.Get("login.aspx")
         b.PostBack(New Dictionary(Of String, String) From {{"txt_ID", "<script>"}, {"btn_forget_pwd", "忘记密码"}})
