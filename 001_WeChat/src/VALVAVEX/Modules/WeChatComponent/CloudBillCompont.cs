@@ -35,9 +35,9 @@ namespace VALVAVEX.Modules.WeChatComponent
             this.root = new Lazy<TreeNode>(() => root);
         }
 
-        public CloudBillCompont(Lazy<TreeNode> lazySetter, TreeNodeStore _store,string sourceApp)
+        public CloudBillCompont(Lazy<TreeNode> lazyRoot, TreeNodeStore _store,string sourceApp)
         {
-            this.root = lazySetter;
+            this.root = lazyRoot;
             store = _store;
             this.id = sourceApp;
         }
@@ -51,10 +51,10 @@ namespace VALVAVEX.Modules.WeChatComponent
                 // Bills without an account are gathered under one shared default account node
                 // instead of being dropped.
                 var userid = it.AppUserAccount?.Account ?? "默认账号";
-                var headering = root.Value
+                var billNode = root.Value
                     .Find(userid, () => Config.FindNode(package, store["Account"], userid, userid))
                     .Find("账单", () => Config.FindNode(package, store["Account"]["Bill"], id));
-                headering.DataContext.Add(it);
+                billNode.DataContext.Add(it);
             }
 
             var monthCloudBillRecords = models.OfType<MonthStatistic>();

@@ -43,9 +43,9 @@ namespace VALVAVEX.Modules.WeChatComponent
                 {
                     // Looked up again for each group, but NodeService.Find creates the root only
                     // once per package.
-                    var header = FindRoot(package);
-                    var headering = header.Find(o.Key ?? "本地", () => FindChildNode(Store["NoteV2"], package, o.Key ?? "本地"));
-                    headering.DataContext.AddRange(o.ToArray());
+                    var root = FindRoot(package);
+                    var node = root.Find(o.Key ?? "本地", () => FindChildNode(Store["NoteV2"], package, o.Key ?? "本地"));
+                    node.DataContext.AddRange(o.ToArray());
                 });
             }
 
