@@ -131,7 +131,7 @@ Public Class apple_battery
         ' Starting value larger than any possible squared degree difference, which is at most 180²
         ' + 360² = 162000.
         Dim _min As Double = 100000000
-        Dim _restaurant As DataRow = Nothing
+        Dim _center As DataRow = Nothing
         For Each _row As DataRow In dt.Rows
             Dim a = Math.Abs(Convert.ToDouble(gp.lat) - Convert.ToDouble(_row("CE_GPS_LAT")))
             Dim b = Math.Abs(Convert.ToDouble(gp.lng) - Convert.ToDouble(_row("CE_GPS_LNG")))
@@ -144,11 +144,11 @@ Public Class apple_battery
             _row("distance") = _distance
             If _distance < _min Then
                 _min = _distance
-                _restaurant = _row
+                _center = _row
             End If
         Next
         ' Keeps only stores in the nearest store's city, nearest first.
-        Dim dr_array As DataRow() = dt.Select("ce_belong_city =" + _restaurant("ce_belong_city").ToString, "distance asc")
+        Dim dr_array As DataRow() = dt.Select("ce_belong_city =" + _center("ce_belong_city").ToString, "distance asc")
         For i As Integer = 0 To dr_array.Length - 1
             Dim dr As DataRow = dr_array(i)
             ' Rows with an empty "main" are never offered. The city and store lists apply the same
@@ -187,7 +187,6 @@ Public Class apple_battery
             For Each row As DataRow In dt.Rows
                 If row("main").ToString <> "" Then
                     Dim city As String = convert_string(row("city"))
-                    Dim province As String = convert_string(row("ce_code"))
                     If ddl_city.Items.FindByValue(city) Is Nothing Then
                         ddl_city.Items.Add(New ListItem(city, city))
                     End If

@@ -98,14 +98,13 @@ Public Class customer_news_reply
     ''' Returns True only when the platform's JSON answer has errcode "0". Any other code counts as
     ''' a failed send.
     ''' </summary>
-    Private Function SendReplyContent(weCahtId As String, content As String) As Boolean
-        Dim open_id As String = weCahtId
+    Private Function SendReplyContent(wechatId As String, content As String) As Boolean
         Dim Access_Token As String = comm_fun.GetToken
-        Dim JsonTxt As String = comm_fun.GetJasonTxt(open_id, content)
-        Dim GetBuyListUrl As String = "https://api.weixin.qq.com/cgi-bin/message/custom/send?access_token=" + Access_Token
-        Dim strResult As String = comm_fun.GetDataFromUrl(GetBuyListUrl, JsonTxt)
-        Dim Obj As ActionResult = JsonConvert.DeserializeObject(Of ActionResult)(strResult)
-        If Obj.errcode = "0" Then
+        Dim JsonTxt As String = comm_fun.GetJasonTxt(wechatId, content)
+        Dim url As String = "https://api.weixin.qq.com/cgi-bin/message/custom/send?access_token=" + Access_Token
+        Dim strResult As String = comm_fun.GetDataFromUrl(url, JsonTxt)
+        Dim result As ActionResult = JsonConvert.DeserializeObject(Of ActionResult)(strResult)
+        If result.errcode = "0" Then
             Return True
         Else
             Return False

@@ -219,8 +219,8 @@ Partial Public Class customer_news_reply2
     End Sub
 
 
-    Private Function SendReplyContent(ByVal wecahtId As String, ByVal sendText As String) As ErrorInfo
-        Dim jsonText As String = comm_fun.GetJasonTxt(wecahtId, sendText)
+    Private Function SendReplyContent(ByVal wechatId As String, ByVal sendText As String) As ErrorInfo
+        Dim jsonText As String = comm_fun.GetJasonTxt(wechatId, sendText)
         Dim posData As New PostData() With {
             .BaseUrl = "https://api.weixin.qq.com/cgi-bin/message/custom/send",
             .JsonData = jsonText

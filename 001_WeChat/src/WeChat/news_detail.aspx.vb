@@ -56,23 +56,23 @@ Public Class news_detail
                 lbl_title.Text = dr("AR_TITLE").ToString
                 lbl_type.Text = dr("TYPE_NAME").ToString
 
-                Dim results As Boolean = Not String.IsNullOrEmpty(dr("AR_OTHER_URL").ToString.Trim)
+                Dim hasOtherUrl As Boolean = Not String.IsNullOrEmpty(dr("AR_OTHER_URL").ToString.Trim)
 
-                Dim sequare As StringBuilder = New StringBuilder(100)
-                sequare.AppendLine("<table width='100%'>")
-                sequare.AppendLine("<tr>")
-                sequare.AppendLine(dr("AR_CONTENT").ToString)
-                sequare.AppendLine("</tr>")
-                If results Then
-                    sequare.AppendLine("<tr>")
-                    sequare.AppendLine("<td style ='text-align:center;'>")
+                Dim html As StringBuilder = New StringBuilder(100)
+                html.AppendLine("<table width='100%'>")
+                html.AppendLine("<tr>")
+                html.AppendLine(dr("AR_CONTENT").ToString)
+                html.AppendLine("</tr>")
+                If hasOtherUrl Then
+                    html.AppendLine("<tr>")
+                    html.AppendLine("<td style ='text-align:center;'>")
 
-                    sequare.AppendLine(String.Format("<a href='https://mp.weixin.qq.com/mp/redirect?url={0}'><image src='../images/link.jpg'></image></a>", System.Web.HttpUtility.UrlEncode(dr("AR_OTHER_URL").ToString)))
-                    sequare.AppendLine("</td>")
-                    sequare.AppendLine("</tr>")
+                    html.AppendLine(String.Format("<a href='https://mp.weixin.qq.com/mp/redirect?url={0}'><image src='../images/link.jpg'></image></a>", System.Web.HttpUtility.UrlEncode(dr("AR_OTHER_URL").ToString)))
+                    html.AppendLine("</td>")
+                    html.AppendLine("</tr>")
                 End If
-                sequare.AppendLine("</table>")
-                lit_content.Text = sequare.ToString()
+                html.AppendLine("</table>")
+                lit_content.Text = html.ToString()
 
             End If
 

@@ -80,9 +80,8 @@ Public Class send_msg
                 Return "err@" & ip_err
             End If
         End If
-        Dim wxid As String = str_wechat_id
         Dim token As String = GetToken()
-        Dim para As String = GetJasonTxt(wxid, str_content)
+        Dim para As String = GetJasonTxt(str_wechat_id, str_content)
         Dim url As String = "https://api.weixin.qq.com/cgi-bin/message/custom/send?access_token=" & token
         Dim rtn As String = GetDataFromUrl(url, para)
         Dim result As ActionResult = Newtonsoft.Json.JsonConvert.DeserializeObject(Of ActionResult)(rtn)

@@ -44,8 +44,8 @@ Partial Public Class upload_image
             SaveSamllPhoto("..\files\upload_image\", timeName)
             ' Keeps only the text after the last backslash, so a full client path reduces to the
             ' file name.
-            Dim streams As String() = txt_file.PostedFile.FileName.Split(New String() {"\"}, StringSplitOptions.RemoveEmptyEntries)
-            Dim name As String = streams(streams.Length - 1)
+            Dim parts As String() = txt_file.PostedFile.FileName.Split(New String() {"\"}, StringSplitOptions.RemoveEmptyEntries)
+            Dim name As String = parts(parts.Length - 1)
             save_image_info(name, timeName & ".jpg")
             comm_fun.mesbox(Me.Page, "上传图片成功!")
             BindImgs()
@@ -147,8 +147,8 @@ Partial Public Class upload_image
         Try
             ' Only data rows hold these controls; header, footer and pager rows are skipped.
             If e.Item.ItemType = ListItemType.AlternatingItem Or e.Item.ItemType = ListItemType.Item Then
-                Dim img As Label = CType(e.Item.FindControl("lblPhotoName"), Label)
-                Dim name As String = img.Text
+                Dim lbl As Label = CType(e.Item.FindControl("lblPhotoName"), Label)
+                Dim name As String = lbl.Text
 
                 ' Links assume the application is served over http under /wechat on the requesting
                 ' host.
@@ -176,8 +176,8 @@ Partial Public Class upload_image
             ' The comparison is case-sensitive, so the grid's CommandName must be exactly
             ' "delete".
             If e.CommandName = "delete" Then
-                Dim img As Label = CType(e.Item.FindControl("lblPhotoName"), Label)
-                Dim name As String = img.Text
+                Dim lbl As Label = CType(e.Item.FindControl("lblPhotoName"), Label)
+                Dim name As String = lbl.Text
 
                 Dim cmd As New SqlCommand
                 Dim sql As New StringBuilder(64)
